@@ -1,0 +1,147 @@
+Imports System.Collections.ObjectModel
+Imports System.Text.RegularExpressions
+Imports Newtonsoft.Json
+Imports Newtonsoft.Json.Converters
+Imports Newtonsoft.Json.Linq
+
+Namespace ListProviders
+Public Class RecentChangesListProvider
+    Dim rcsite As WikiSite
+    Dim rclimit As Integer
+    Public Sub New(site As WikiSite)
+        If site Is Nothing Then Throw New ArgumentNullException(NameOf(site))
+        site.ThrowIfUninitalized()
+        rcsite = site
+        rclimit = 50
+    End Sub
+
+    Public Property IncludeOnly As String
+    Public Property ExcludeUser As String
+    Public Property Limit As Integer
+        Get
+            Return rclimit
+        End Get
+        Set(value As Integer)
+            ' Accepts 1 to 500. The constructor starts it at 50 without going through this check.
+            If value <= 0 OrElse value > 500 Then Throw New ArgumentOutOfRangeException(NameOf(value))
+            rclimit = value
+        End Set
+    End Property
+    Public Property IncludeUnpatrolledOnly As Boolean
+    Public Property IsAnonymousExcluded As Boolean
+    Public Property IsMinorEditsExcluded As Boolean
+    ''' <summary>
+    ''' Bot edits are hidden unless the caller turns this off.
+    ''' </summary>
+    Public Property IsBotEditsExcluded As Boolean = True
+    Public Property IsMyEditsExcluded As Boolean
+    Private ReadOnly Property RcShow As String
+        Get
+            Dim temp_1 As String = ""
+            Dim temp_2 As String = ""
+            Dim temp_3 As String = ""
+            Dim temp_4 As String = ""
+            ' The unpatrolled filter is silently dropped when the current user cannot patrol.
+            If Me.IncludeUnpatrolledOnly AndAlso
+                Me.rcsite.CurrentUserInfo.CanPatrol Then
+                temp_1 = "!patrolled"
+            End If
+            If Me.IsAnonymousExcluded Then
+                temp_2 = "!anon"
+            End If
+            If Me.IsMinorEditsExcluded Then
+                temp_3 = "!minor"
+            End If
+            If Me.IsBotEditsExcluded Then
+                temp_4 = "!bot"
+            End If
+            Return CombineValue(temp_1, temp_2, temp_3, temp_4)
+        End Get
+    End Property
+    Private ReadOnly Property CurrentParameters As ReadOnlyDictionary(Of String, String)
+        Get
+            Dim rd As New Dictionary(Of String, String) From {
+                {"list", "recentchanges"},
+                {"rclimit", Me.Limit.ToString}, {"rctype", "edit|new|log"}}
+            ' The patrolled flag is requested only for users who can patrol.
+            If Me.rcsite.CurrentUserInfo.CanPatrol Then
+                rd.Add("rcprop", "title|timestamp|ids|user|userid|comment|parsedcomment|flags|sizes|redirect|loginfo|patrolled")
+            Else
+                rd.Add("rcprop", "title|timestamp|ids|user|userid|comment|parsedcomment|flags|sizes|redirect|loginfo")
+            End If
+            Dim rcs As String = RcShow
+            If RcShow <> "" Then
+                rd.Add("rcshow", rcs)
+            End If
+            Dim iue_regex As New Regex(Me.rcsite.CurrentSiteInfo.InvalidUserNameExpression)
+            ' This overwrites the public ExcludeUser property, so the current user name stays
+            ' there for later calls even after the flag is cleared.
+            If Me.IsMyEditsExcluded Then
+                ExcludeUser = Me.rcsite.CurrentUserInfo.Name
+            End If
+            ' ExcludeUser takes precedence, and IncludeOnly is sent only when no user is excluded.
+            If Me.ExcludeUser <> "" Then
+                rd.Add("rcexcludeuser", Me.ExcludeUser)
+            ElseIf Me.IncludeOnly <> "" Then
+                rd.Add("rcuser", Me.IncludeOnly)
+            End If
+            Me.rcsite.FillWithInfoParams(rd)
+            Return rd.ToReadOnlyDictionary
+        End Get
+    End Property
+    Private Class RecentChangeItemCreater
+        Inherits CustomCreationConverter(Of IRecentChangeEntry)
+        ''' <summary>
+        ''' Never called, because ReadJson uses the overload that receives the loaded object.
+        ''' </summary>
+        Public Overloads Overrides Function Create(objectType As Type) As IRecentChangeEntry
+            Throw New NotImplementedException()
+        End Function
+        Public Overloads Function Create(objectType As Type, jobj As JObject) As IRecentChangeEntry
+            Dim type_value As String = jobj.Property("type")
+            Dim type As IRecentChangeEntry
+            Select Case type_value
+                Case "new", "edit"
+                    type = New RecentChangeEntry
+                Case "log"
+                    type = New RecentChangeLogEntry
+                Case Else
+                    ' A single entry of an unknown type makes the whole pull fail, not just that
+                    ' entry.
+                    Throw New NotSupportedException($"不支持类型为{type_value}的数据。")
+            End Select
+            Return type
+        End Function
+        ''' <summary>
+        ''' The whole object is loaded first so its "type" field can pick the concrete entry class.
+        ''' Only then are the fields filled in from a fresh reader.
+        ''' </summary>
+        Public Overrides Function ReadJson(reader As JsonReader, objectType As Type, existingValue As Object, serializer As JsonSerializer) As Object
+            Dim jobj = JObject.Load(reader)
+
+            Dim target As IRecentChangeEntry = Me.Create(objectType, jobj)
+
+            serializer.Populate(jobj.CreateReader, target)
+
+            Return target
+        End Function
+    End Class
+    Public Async Function PullRecentChangesAsync(token As Threading.CancellationToken) As Task(Of ReadOnlyCollection(Of IRecentChangeEntry))
+        Dim resp As JToken = Await Me.rcsite.BaseClient.GetAsync(Me.rcsite.ApiUri, "pull-recent-changes", "query", Me.CurrentParameters, token)
+        Me.rcsite.ManuallyUpdateInfo(resp)
+        Dim rcResult As ReadOnlyCollection(Of IRecentChangeEntry) = Await Me.DeserializeData(resp("query")("recentchanges"))
+        Return rcResult
+    End Function
+    Public Async Function PullRecentChangesAsync() As Task(Of ReadOnlyCollection(Of IRecentChangeEntry))
+        Dim item As ReadOnlyCollection(Of IRecentChangeEntry) = Await Me.PullRecentChangesAsync(Threading.CancellationToken.None)
+        Return item
+    End Function
+    Private Async Function DeserializeData(token As JToken) As Task(Of ReadOnlyCollection(Of IRecentChangeEntry))
+        Dim creater As New RecentChangeItemCreater
+        ' The token is serialized back to text and parsed on a pool thread, keeping that work off
+        ' the caller's thread.
+        Return Await Task.Run(Function() JsonConvert.DeserializeObject(Of ReadOnlyCollection(Of IRecentChangeEntry))(token.ToString, creater))
+    End Function
+
+End Class
+End Namespace

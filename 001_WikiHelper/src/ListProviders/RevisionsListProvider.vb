@@ -1,0 +1,158 @@
+Imports System.Collections.ObjectModel
+Imports System.Text.RegularExpressions
+Imports System.Threading
+Imports Newtonsoft.Json
+Imports Newtonsoft.Json.Linq
+
+Namespace ListProviders
+''' <summary>
+''' Builds revision query parameters from the filter properties and returns the revisions of the
+''' given page titles or revision ids.
+''' </summary>
+Public Class RevisionsListProvider
+    Implements IQueryContinuable
+    ''' <summary>
+    ''' Revision fields to request, joined with "|".
+    ''' </summary>
+    Private Const RvProp As String = "ids|timestamp|flags|comment|user|userid|parsedcomment|userid|size|tags"
+    Private rvlimit As Integer = 20
+    Private rvcontinue As String
+    Private lastparamhash As Double
+    Private site As WikiSite
+    Public Property Limit As Integer
+        Get
+            Return Me.rvlimit
+        End Get
+        Set(value As Integer)
+            ' Zero and negative limits are rejected; when UseMaxLimit is True this value is not
+            ' sent.
+            If value <= 0 Then
+                Throw New ArgumentOutOfRangeException(NameOf(value))
+            End If
+            Me.rvlimit = value
+        End Set
+    End Property
+    Public Property UseMaxLimit As Boolean
+    Public Property RevisionStart As Date
+    Public Property RevisionEnd As Date
+    Public Property StartId As Integer
+    Public Property EndId As Integer
+    Public Property IncludeUser As String
+    Public Property ExcludeUser As String
+    Public Sub New(site As WikiSite)
+        Me.site = site
+    End Sub
+    Private ReadOnly Property CurrentParameters As Dictionary(Of String, String)
+        Get
+            Dim params As New Dictionary(Of String, String) From {
+                    {"rvprop", RvProp}
+                }
+            Dim userNameRegex As New Regex(Me.site.CurrentSiteInfo.InvalidUserNameExpression)
+            ' "max" replaces the numeric limit whenever UseMaxLimit is set.
+            params.Add("rvlimit", If(Me.UseMaxLimit, "max", rvlimit.ToString()))
+            ' CDate(Nothing) is Date.MinValue, so a date left at its default is not sent.
+            If RevisionStart > CDate(Nothing) Then
+                params.Add("rvstart", CStr(RevisionStart))
+            End If
+            If RevisionEnd > CDate(Nothing) Then
+                params.Add("rvend", CStr(RevisionEnd))
+            End If
+            ' Ids of zero or less count as unset and are omitted.
+            If StartId > 0 Then
+                params.Add("rvstartid", StartId.ToString)
+            End If
+            If EndId > 0 Then
+                params.Add("rvendid", EndId.ToString())
+            End If
+            If Not String.IsNullOrEmpty(IncludeUser) AndAlso userNameRegex.IsMatch(IncludeUser) Then
+                params.Add("rvuser", IncludeUser)
+            End If
+            If Not String.IsNullOrEmpty(ExcludeUser) AndAlso userNameRegex.IsMatch(ExcludeUser) Then
+                params.Add("rvexcludeuser", ExcludeUser)
+            End If
+            Return params
+        End Get
+    End Property
+    ''' <summary>
+    ''' Covers only the date, id and user filters; changing Limit or UseMaxLimit does not change
+    ''' this value.
+    ''' </summary>
+    Private ReadOnly Property ParametersHashCode As Double Implements IQueryContinuable.ParametersHashCode
+        Get
+            Return ComputeHashForParams(RevisionStart, RevisionEnd, StartId, EndId, IncludeUser, ExcludeUser)
+        End Get
+    End Property
+    ''' <summary>
+    ''' True only if a continue value exists and the filters still hash to the value stored with it,
+    ''' so a continuation never runs under changed filters.
+    ''' </summary>
+    Public ReadOnly Property CanContinue As Boolean Implements IQueryContinuable.CanContinue
+        Get
+            Return Not String.IsNullOrEmpty(Me.rvcontinue) AndAlso Me.lastparamhash = Me.ParametersHashCode
+        End Get
+    End Property
+    ''' <summary>
+    ''' One entry of query.pages; a missing page has Missing set and is skipped, not read for
+    ''' revisions.
+    ''' </summary>
+    <JsonObject>
+    Private Class RevisionQueryResult
+        Public Property Missing As Boolean
+        Public Property Title As String
+        Public Property Revisions As ReadOnlyCollection(Of Revision)
+    End Class
+    Public Async Function NextAsync(token As CancellationToken) As Task(Of ReadOnlyCollection(Of Revision))
+    End Function
+    ''' <summary>
+    ''' Nothing throws; an empty array returns an empty collection without sending a request.
+    ''' </summary>
+    Public Async Function GetRevisionsAsync(token As CancellationToken, ParamArray pageNames As String()) As Task(Of ReadOnlyCollection(Of Revision))
+        If pageNames Is Nothing Then
+            Throw New ArgumentNullException(NameOf(pageNames))
+        End If
+        Dim result As New List(Of Revision)
+        If pageNames.Length = 0 Then
+            Return New ReadOnlyCollection(Of Revision)(result)
+        End If
+        ' CurrentParameters builds a new dictionary on each read, so adding titles here does not
+        ' affect later calls.
+        Dim params = Me.CurrentParameters
+        ' Blank titles are dropped and the rest joined with "|".
+        params.Add("titles", CombineValue(pageNames))
+        Dim data = Await Me.site.BaseClient.GetAsync(Me.site.ApiUri, "get-revision", "query", ToReadOnlyDictionary(params))
+        Return Await Me.ParseDataAsync(data)
+    End Function
+    Public Async Function GetRevisionsAsync(token As CancellationToken, ParamArray revIds As Integer()) As Task(Of ReadOnlyCollection(Of Revision))
+        If revIds Is Nothing Then
+            Throw New ArgumentNullException(NameOf(revIds))
+        End If
+        Dim result As New List(Of Revision)
+        If revIds.Length = 0 Then
+            Return New ReadOnlyCollection(Of Revision)(result)
+        End If
+        Dim params = Me.CurrentParameters
+        params.Add("revids", CombineValue(revIds))
+        Dim data = Await Me.site.BaseClient.GetAsync(Me.site.ApiUri, "get-revision", "query", ToReadOnlyDictionary(params))
+        Return Await Me.ParseDataAsync(data)
+    End Function
+    ''' <summary>
+    ''' Expects query.pages to be a JSON array; missing pages are logged and left out of the result.
+    ''' </summary>
+    Private Async Function ParseDataAsync(dataToken As JToken) As Task(Of ReadOnlyCollection(Of Revision))
+        Dim cnt = dataToken("query")("pages").ToString()
+        Dim result = New List(Of Revision)()
+        ' Deserialization runs on the thread pool so the caller is not blocked.
+        Dim queryPages = Await Task.Run(Function()
+                                            Return JsonConvert.DeserializeObject(Of ReadOnlyCollection(Of RevisionQueryResult))(cnt)
+                                        End Function)
+        For Each page In queryPages
+            If page.Missing Then
+                My.Application.Log.WriteEntry(page.Title & "页面不存在。")
+                Continue For
+            End If
+            result.AddRange(page.Revisions)
+        Next
+        Return result.AsReadOnly()
+    End Function
+End Class
+End Namespace

@@ -1,0 +1,11 @@
+Public Enum WikiTokenType
+    ''' <summary>
+    ''' None is 0, so an unset WikiTokenType field reads as None.
+    ''' </summary>
+    None
+    Csrf
+    Login
+    Patrol
+    UserRight
+    Watch
+End Enum
