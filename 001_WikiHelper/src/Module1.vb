@@ -3,6 +3,7 @@ Imports System.Globalization
 Imports System.Text
 
 Module Module1
+    <Runtime.CompilerServices.Extension>
     Public Function ToReadOnlyDictionary(dict As Dictionary(Of String, String)) As ReadOnlyDictionary(Of String, String)
         Return New ReadOnlyDictionary(Of String, String)(dict)
     End Function

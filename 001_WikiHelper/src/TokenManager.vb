@@ -39,7 +39,7 @@ Public Class TokenManager
             ' Checked before the lookup so that an undefined value gets
             ' InvalidEnumArgumentException instead of KeyNotFoundException.
             If Not [Enum].IsDefined(GetType(WikiTokenType), mwTokenType) Then
-                Throw New InvalidEnumArgumentException(paramName:=NameOf(mwTokenType),
+                Throw New InvalidEnumArgumentException(argumentName:=NameOf(mwTokenType),
                                                        invalidValue:=mwTokenType,
                                                        enumClass:=GetType(WikiTokenType))
             End If
