@@ -146,13 +146,13 @@ Public Class WikiClient
     End Function
 
     ''' <summary>
-    ''' Json.NET matches property names case-insensitively, so the API's lowercase code, info and
+    ''' Json.NET matches property names case-insensitively, so the API's lowercase code, text and
     ''' module fields fill these.
     ''' </summary>
     <JsonObject>
     Private Class JsonErrData
         Property Code As String
-        Property Info As String
+        Property Text As String
         Property [Module] As String
     End Class
 
@@ -173,11 +173,11 @@ Public Class WikiClient
                 ' array, becomes an AggregateException.
                 If errList.Count = 1 Then
                     Dim err = errList(0)
-                    Throw New ApiException(err.Info, err.Code, err.Module)
+                    Throw New ApiException(err.Text, err.Code, err.Module)
                 Else
                     Dim exList As New List(Of ApiException)
                     For Each item In errList
-                        exList.Add(New ApiException(item.Info, item.Code, item.Module))
+                        exList.Add(New ApiException(item.Text, item.Code, item.Module))
                     Next
                     Throw New AggregateException(exList)
                 End If

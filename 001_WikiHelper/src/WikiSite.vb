@@ -212,7 +212,7 @@ Public Class WikiSite
         ' Any result other than "Success" throws, and the server's reason is appended to the
         ' message.
         If resultToken.Item("login").Item("result") <> "Success" Then
-            Dim reason As String = resultToken.Item("login").Item("reason")
+            Dim reason As String = resultToken.Item("login").Item("reason").Item("text")
             My.Application.Log.WriteEntry("登录失败，机器人的名称或密码有误。", Diagnostics.TraceEventType.Error)
             Throw New LoginFailException("登录" & botName & "失败，请检查是否创建了对应名称的机器人，是否键入了错误的密码。" & reason)
         Else
@@ -230,8 +230,10 @@ Public Class WikiSite
     End Function
 
     Public Async Function LogOutAsync(token As CancellationToken) As Task
-        Dim param As New Dictionary(Of String, String)
-        Await BaseClient.GetAsync(ApiUri, "logout", "logout", ToReadOnlyDictionary(param), token)
+        ' Logging out is POSTed with a csrf token, checked and refreshed first as in PatrolAsync.
+        If Not Await TokenManager.CheckTokenAsync(WikiTokenType.Csrf, token) Then Await TokenManager.RefreshTokenAsync(WikiTokenType.Csrf, token)
+        Dim param As New Dictionary(Of String, String) From {{"token", TokenManager(WikiTokenType.Csrf)}}
+        Await BaseClient.PostAsync(ApiUri, "logout", "logout", ToReadOnlyDictionary(param), token)
         ' The refresh makes CurrentUserInfo reflect the logged-out, anonymous state.
         Await RefreshCurrentUserInfoAsync()
     End Function

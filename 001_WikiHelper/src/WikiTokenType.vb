@@ -6,6 +6,6 @@ Public Enum WikiTokenType
     Csrf
     Login
     Patrol
-    UserRight
+    UserRights
     Watch
 End Enum

@@ -13,3 +13,29 @@ Public Class WikiSiteTests
         Assert.True(Await site.TokenManager.CheckTokenAsync(WikiTokenType.Csrf))
     End Function
 End Class
+
+Public Class LoginTests
+    <Fact>
+    Public Async Function LoginWithBotPasswordThenLogOutGivesAnonymousUser() As Task
+        Dim site = Await ConnectAsync(SysopBot, SysopPassword)
+        Assert.False(site.CurrentUserInfo.IsAnonymous)
+        Assert.True(site.CurrentUserInfo.IsInGroup("sysop"))
+        Await site.LogOutAsync()
+        Assert.True(site.CurrentUserInfo.IsAnonymous)
+    End Function
+
+    <Fact>
+    Public Async Function WrongPasswordThrowsLoginFailExceptionWithTheReason() As Task
+        Dim site = Await ConnectAsync()
+        Dim ex = Await Assert.ThrowsAsync(Of LoginFailException)(Function() site.LoginAsync(SysopBot, "not-the-password"))
+        Assert.EndsWith("Incorrect username or password entered. Please try again.", ex.Message)
+        Assert.True(site.CurrentUserInfo.IsAnonymous)
+    End Function
+
+    <Fact>
+    Public Async Function NameMatchingTheInvalidNamePatternIsRefused() As Task
+        Dim site = Await ConnectAsync()
+        Dim name = "Bad" & site.CurrentSiteInfo.InvalidUserNameExpression & "Name"
+        Await Assert.ThrowsAsync(Of ArgumentException)(Function() site.LoginAsync(name, "whatever"))
+    End Function
+End Class
