@@ -41,6 +41,12 @@ Module Module1
         Return builder.ToString()
     End Function
     ''' <summary>
+    ''' The ISO 8601 timestamp in UTC that MediaWiki takes, such as "2026-12-16T01:20:26Z".
+    ''' </summary>
+    Public Function ToIsoTimestamp(value As Date) As String
+        Return value.ToUniversalTime().ToString("yyyy-MM-dd'T'HH:mm:ss'Z'", CultureInfo.InvariantCulture)
+    End Function
+    ''' <summary>
     ''' Starts at baseValue and, for each non-Nothing value, computes result * mulValue + hash;
     ''' Nothing values are skipped, so (Nothing, x) and (x, Nothing) hash alike.
     ''' </summary>

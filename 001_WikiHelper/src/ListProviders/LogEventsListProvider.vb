@@ -25,13 +25,18 @@ Public Class LogEventsListProvider
                 {"lelimit", lelimit.ToString},
                 {"leprop", "ids|title|type|user|userid|timestamp|comment|parsedcomment|details"}
             }
-        Dim legaltitleregex As New Text.RegularExpressions.Regex(lesite.CurrentSiteInfo.LegalTitleExpression)
+        ' legaltitlechars is a character list over a title's UTF-8 bytes (\x80-\xFF stands for
+        ' any other script), so the title is matched as those bytes read one to a character.
+        Dim legaltitleregex As New Text.RegularExpressions.Regex("^[" & lesite.CurrentSiteInfo.LegalTitleExpression & "]+$")
+        Dim titlebytes As String = Text.Encoding.GetEncoding(28591).GetString(Text.Encoding.UTF8.GetBytes(If(Title, "")))
         Dim invalidusernamereg As New Text.RegularExpressions.Regex(lesite.CurrentSiteInfo.InvalidUserNameExpression)
 
         ' A title that fails the site's legal-title pattern is dropped rather than rejected, so
         ' the query then spans all titles.
-        If Not String.IsNullOrWhiteSpace(Title) AndAlso legaltitleregex.IsMatch(Title) Then hashtable.Add("letitle", Title)
+        If Not String.IsNullOrWhiteSpace(Title) AndAlso legaltitleregex.IsMatch(titlebytes) Then hashtable.Add("letitle", Title)
         If Not String.IsNullOrWhiteSpace(LogType) Then hashtable.Add("letype", LogType)
+        If LogStart > Date.MinValue Then hashtable.Add("lestart", ToIsoTimestamp(LogStart))
+        If LogEnd > Date.MinValue Then hashtable.Add("leend", ToIsoTimestamp(LogEnd))
         ' A user name matching the site's invalid-name pattern is likewise dropped, and the query
         ' then spans all users.
         If Not String.IsNullOrWhiteSpace(Executer) AndAlso Not invalidusernamereg.IsMatch(Executer) Then hashtable.Add("leuser", Executer)
@@ -100,7 +105,8 @@ Public Class LogEventsListProvider
         lecontinue = ""
         paramhashcodelast = 0
         Dim query As Newtonsoft.Json.Linq.JToken = Await lesite.BaseClient.GetAsync(lesite.ApiUri, "get-logs", "query", GetParameters(False))
-        lecontinue = CStr(query("continue")("lecontinue"))
+        ' The last page has no continue object, which leaves lecontinue empty.
+        lecontinue = CStr(query("continue")?("lecontinue"))
         paramhashcodelast = ParametersHashCode
         lesite.ManuallyUpdateInfo(query)
         Return JsonConvert.DeserializeObject(Of ObjectModel.ReadOnlyCollection(Of LogEventEntry))(query("query")("logevents").ToString, lesite.DefaultSerializerSettings)
@@ -114,7 +120,7 @@ Public Class LogEventsListProvider
         ' Without a usable token this fetches the first page again instead of the next one.
         If Not CanContinue Then Return Await QueryAsync(token)
         Dim query As Newtonsoft.Json.Linq.JToken = Await lesite.BaseClient.GetAsync(lesite.ApiUri, "get-logs-continued", "query", GetParameters(True))
-        lecontinue = CStr(query("continue")("lecontinue"))
+        lecontinue = CStr(query("continue")?("lecontinue"))
         paramhashcodelast = ParametersHashCode
         Return JsonConvert.DeserializeObject(Of ObjectModel.ReadOnlyCollection(Of LogEventEntry))(query("query")("logevents").ToString, lesite.DefaultSerializerSettings)
     End Function

@@ -18,6 +18,7 @@ Public Class RevisionsListProvider
     Private rvlimit As Integer = 20
     Private rvcontinue As String
     Private lastparamhash As Double
+    Private lastquery As Dictionary(Of String, String)
     Private site As WikiSite
     Public Property Limit As Integer
         Get
@@ -42,20 +43,26 @@ Public Class RevisionsListProvider
     Public Sub New(site As WikiSite)
         Me.site = site
     End Sub
-    Private ReadOnly Property CurrentParameters As Dictionary(Of String, String)
+    ''' <summary>
+    ''' MediaWiki takes the list options (limit, dates, ids, users) only for a single page: with
+    ''' several titles or with revision ids it refuses them (invalidparammix).
+    ''' </summary>
+    Private ReadOnly Property CurrentParameters(listOptions As Boolean) As Dictionary(Of String, String)
         Get
             Dim params As New Dictionary(Of String, String) From {
+                    {"prop", "revisions"},
                     {"rvprop", RvProp}
                 }
+            If Not listOptions Then Return params
             Dim userNameRegex As New Regex(Me.site.CurrentSiteInfo.InvalidUserNameExpression)
             ' "max" replaces the numeric limit whenever UseMaxLimit is set.
             params.Add("rvlimit", If(Me.UseMaxLimit, "max", rvlimit.ToString()))
             ' CDate(Nothing) is Date.MinValue, so a date left at its default is not sent.
             If RevisionStart > CDate(Nothing) Then
-                params.Add("rvstart", CStr(RevisionStart))
+                params.Add("rvstart", ToIsoTimestamp(RevisionStart))
             End If
             If RevisionEnd > CDate(Nothing) Then
-                params.Add("rvend", CStr(RevisionEnd))
+                params.Add("rvend", ToIsoTimestamp(RevisionEnd))
             End If
             ' Ids of zero or less count as unset and are omitted.
             If StartId > 0 Then
@@ -64,10 +71,10 @@ Public Class RevisionsListProvider
             If EndId > 0 Then
                 params.Add("rvendid", EndId.ToString())
             End If
-            If Not String.IsNullOrEmpty(IncludeUser) AndAlso userNameRegex.IsMatch(IncludeUser) Then
+            If Not String.IsNullOrEmpty(IncludeUser) AndAlso Not userNameRegex.IsMatch(IncludeUser) Then
                 params.Add("rvuser", IncludeUser)
             End If
-            If Not String.IsNullOrEmpty(ExcludeUser) AndAlso userNameRegex.IsMatch(ExcludeUser) Then
+            If Not String.IsNullOrEmpty(ExcludeUser) AndAlso Not userNameRegex.IsMatch(ExcludeUser) Then
                 params.Add("rvexcludeuser", ExcludeUser)
             End If
             Return params
@@ -101,7 +108,23 @@ Public Class RevisionsListProvider
         Public Property Title As String
         Public Property Revisions As ReadOnlyCollection(Of Revision)
     End Class
+    ''' <summary>
+    ''' Fetches the page after the last one with the query that got it; empty when there is none.
+    ''' </summary>
     Public Async Function NextAsync(token As CancellationToken) As Task(Of ReadOnlyCollection(Of Revision))
+        If Not CanContinue Then Return New ReadOnlyCollection(Of Revision)(New List(Of Revision))
+        lastquery("rvcontinue") = rvcontinue
+        Return Await QueryAsync(lastquery, token)
+    End Function
+    ''' <summary>
+    ''' Sends a query and keeps it with the answer's continue value for NextAsync.
+    ''' </summary>
+    Private Async Function QueryAsync(params As Dictionary(Of String, String), token As CancellationToken) As Task(Of ReadOnlyCollection(Of Revision))
+        Dim data = Await Me.site.BaseClient.GetAsync(Me.site.ApiUri, "get-revision", "query", ToReadOnlyDictionary(params), token)
+        Me.rvcontinue = CStr(data("continue")?("rvcontinue"))
+        Me.lastparamhash = Me.ParametersHashCode
+        Me.lastquery = params
+        Return Await Me.ParseDataAsync(data)
     End Function
     ''' <summary>
     ''' Nothing throws; an empty array returns an empty collection without sending a request.
@@ -116,11 +139,10 @@ Public Class RevisionsListProvider
         End If
         ' CurrentParameters builds a new dictionary on each read, so adding titles here does not
         ' affect later calls.
-        Dim params = Me.CurrentParameters
+        Dim params = Me.CurrentParameters(pageNames.Count(Function(name) Not String.IsNullOrWhiteSpace(name)) = 1)
         ' Blank titles are dropped and the rest joined with "|".
         params.Add("titles", CombineValue(pageNames))
-        Dim data = Await Me.site.BaseClient.GetAsync(Me.site.ApiUri, "get-revision", "query", ToReadOnlyDictionary(params))
-        Return Await Me.ParseDataAsync(data)
+        Return Await Me.QueryAsync(params, token)
     End Function
     Public Async Function GetRevisionsAsync(token As CancellationToken, ParamArray revIds As Integer()) As Task(Of ReadOnlyCollection(Of Revision))
         If revIds Is Nothing Then
@@ -130,10 +152,9 @@ Public Class RevisionsListProvider
         If revIds.Length = 0 Then
             Return New ReadOnlyCollection(Of Revision)(result)
         End If
-        Dim params = Me.CurrentParameters
+        Dim params = Me.CurrentParameters(False)
         params.Add("revids", CombineValue(revIds))
-        Dim data = Await Me.site.BaseClient.GetAsync(Me.site.ApiUri, "get-revision", "query", ToReadOnlyDictionary(params))
-        Return Await Me.ParseDataAsync(data)
+        Return Await Me.QueryAsync(params, token)
     End Function
     ''' <summary>
     ''' Expects query.pages to be a JSON array; missing pages are logged and left out of the result.

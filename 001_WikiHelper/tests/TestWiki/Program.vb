@@ -7,8 +7,9 @@ Imports System.Text.RegularExpressions
 ''' it, serves it with php -S on a free loopback port, runs the command given as arguments with
 ''' the wiki's address and accounts in environment variables, then stops the wiki and removes it.
 ''' Seeded: the sysop Admin and the plain user Editor, each with a bot password (appid "ci");
-''' Editor's edits of Sandbox (three revisions) and Apple, unpatrolled; the page OldName moved to
-''' NewName; Protected page protected; Doomed page deleted; the user Vandal blocked for 2 days.
+''' Editor's edits of Sandbox (three revisions) and Apple, unpatrolled, then Admin's edit of Sandbox;
+''' the page OldName moved to NewName; Protected page protected; Doomed page deleted; the user
+''' Vandal blocked for 2 days.
 ''' </summary>
 Module Program
     Private Const MaintenanceDir As String = "/usr/share/mediawiki/maintenance/"
@@ -59,6 +60,7 @@ Module Program
         Edit(dir, "Editor", "Sandbox", "First line." & vbLf & "Second line.")
         Edit(dir, "Editor", "Sandbox", "First line." & vbLf & "Changed second line.")
         Edit(dir, "Editor", "Apple", "An apple a day.")
+        Edit(dir, "Admin", "Sandbox", "First line." & vbLf & "Changed second line." & vbLf & "Third line.")
         File.WriteAllText(dir & "/move.txt", "OldName|NewName" & vbLf)
         Php("moveBatch.php", "-u", "Admin", "-r", "Seeding", dir & "/move.txt")
         Php("protect.php", "-u", "Admin", "-r", "Seeding", "Protected page")
