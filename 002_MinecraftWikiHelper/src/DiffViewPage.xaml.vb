@@ -130,16 +130,16 @@ Public Class DiffViewPage
 
     ''' <summary>
     ''' Runs on every RcEntry change, including the assignment in Loaded. For anonymous edits,
-    ''' Editor holds the address passed to GetIpInfo.
+    ''' User holds the address passed to GetIpInfo.
     ''' </summary>
     Private Shared Async Sub RcEntry_ValueChanged(sender As DependencyObject, e As DependencyPropertyChangedEventArgs)
         Dim sndr As DiffViewPage = sender
         Dim rce As RecentChangeEntry = e.NewValue
 
         If Not rce.IsAnonymous Then Return
-        My.Log.WriteEntry($"正在获取{rce.Editor}的归属地...")
+        My.Log.WriteEntry($"正在获取{rce.User}的归属地...")
         Try
-            Dim ipinfo = Await GetIpInfo(rce.Editor)
+            Dim ipinfo = Await GetIpInfo(rce.User)
             sndr.IpLocation = ipinfo.Addr
             My.Log.WriteEntry("IP归属地获取成功。")
         Catch ex As HttpRequestException

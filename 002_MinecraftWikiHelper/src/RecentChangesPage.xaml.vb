@@ -65,7 +65,7 @@ Public Class RecentChangesPage : Inherits Page
             Dim LogPage As New LogViewEntry With {
                 .LogType = "用户权限日志",
                 .DateTime = data.Date,
-                .Executer = data.Executer,
+                .Executer = data.User,
                 .Action = "已将",
                 .Target = data.Title.Replace("User:", ""),
                 .Reason = data.ParsedComment
@@ -116,7 +116,7 @@ Public Class RecentChangesPage : Inherits Page
             Dim LogPage As New LogViewEntry(data.IsUnpatrolled) With {
                 .LogType = "上传日志",
                 .DateTime = data.Date,
-                .Executer = data.Executer,
+                .Executer = data.User,
                 .Action = "上传了",
                 .Target = data.Title,
                 .Reason = data.ParsedComment
@@ -132,7 +132,7 @@ Public Class RecentChangesPage : Inherits Page
             Dim LogPage As New LogViewEntry With {
                 .LogType = "用户资料日志",
                 .DateTime = data.Date,
-                .Executer = data.Executer,
+                .Executer = data.User,
                 .Reason = data.ParsedComment
             }
             ' An unlisted action leaves Action and Target empty, so only the type, user and time
@@ -164,7 +164,7 @@ Public Class RecentChangesPage : Inherits Page
             Dim LogPage As New LogViewEntry With {
                 .LogType = "保护日志",
                 .DateTime = data.Date,
-                .Executer = data.Executer,
+                .Executer = data.User,
                 .Target = data.Title,
                 .Reason = data.ParsedComment
             }
@@ -195,7 +195,7 @@ Public Class RecentChangesPage : Inherits Page
             Dim LogPage As New LogViewEntry With {
                 .LogType = "滥用过滤器日志",
                 .DateTime = data.Date,
-                .Executer = data.Executer,
+                .Executer = data.User,
                 .Target = data.Title,
                 .IsTargetLinkUnavaliable = True
             }
@@ -206,7 +206,7 @@ Public Class RecentChangesPage : Inherits Page
             Dim LogPage As New LogViewEntry With {
                 .LogType = "封禁日志",
                 .DateTime = data.Date,
-                .Executer = data.Executer,
+                .Executer = data.User,
                 .Target = data.Title.Replace("User:", ""),
                 .Reason = data.ParsedComment
             }
@@ -253,7 +253,7 @@ Public Class RecentChangesPage : Inherits Page
             Dim LogPage As New LogViewEntry With {
                 .LogType = "删除日志",
                 .DateTime = data.Date,
-                .Executer = data.Executer,
+                .Executer = data.User,
                 .Reason = data.ParsedComment,
                 .Target = data.Title,
                 .IsTargetLinkUnavaliable = True
@@ -289,7 +289,7 @@ Public Class RecentChangesPage : Inherits Page
             Return New LogViewEntry With {
                 .LogType = "导入日志",
                 .DateTime = data.Date,
-                .Executer = data.Executer,
+                .Executer = data.User,
                 .Action = "通过上传导入了",
                 .Target = data.Title,
                 .Reason = data.ParsedComment
@@ -300,7 +300,7 @@ Public Class RecentChangesPage : Inherits Page
             Dim LogPage As New LogViewEntry With {
                 .LogType = "移动日志",
                 .DateTime = data.Date,
-                .Executer = data.Executer,
+                .Executer = data.User,
                 .Action = "移动页面",
                 .Target = data.Title,
                 .TextAfterTarget = "至",
