@@ -10,6 +10,10 @@ Public Class LogEventsListProviderTests
         Dim second = Await provider.NextAsync()
         Assert.Equal(2, second.Count)
         Assert.True(first.Last().Id > second.First().Id)
+        ' A changed filter no longer continues the last query.
+        provider.LogType = "block"
+        Assert.False(provider.CanContinue)
+        provider.LogType = Nothing
         ' The seeded log fits on one page of 50, which has no continue object.
         provider.Limit = 50
         Dim all = Await provider.QueryAsync()

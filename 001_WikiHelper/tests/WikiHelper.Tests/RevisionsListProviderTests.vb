@@ -13,6 +13,10 @@ Public Class RevisionsListProviderTests
         provider.Limit = 3
         Dim first = Await provider.GetRevisionsAsync(CancellationToken.None, "Sandbox")
         Assert.True(provider.CanContinue)
+        ' A changed filter no longer continues the last query.
+        provider.IncludeUser = "Admin"
+        Assert.False(provider.CanContinue)
+        provider.IncludeUser = Nothing
         Dim rest = Await provider.NextAsync(CancellationToken.None)
         Assert.False(provider.CanContinue)
         Assert.Equal(all.Select(Function(rev) rev.Id), first.Concat(rest).Select(Function(rev) rev.Id))
