@@ -9,7 +9,7 @@ Public Class TitleUrlConverter
     ''' Value must be a String; spaces become underscores as in the wiki's own links. Nothing gives
     ''' Nothing.
     ''' </summary>
-    Public Function Convert(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As Globalization.CultureInfo) As Object Implements IValueConverter.Convert
+    Public Overridable Function Convert(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As Globalization.CultureInfo) As Object Implements IValueConverter.Convert
         Dim title As String = value
         If title Is Nothing Then Return Nothing
         Return New Uri("https://minecraft-zh.gamepedia.com/" & title.Replace(" "c, "_"c))
