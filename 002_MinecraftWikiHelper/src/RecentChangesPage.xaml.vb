@@ -215,9 +215,10 @@ Public Class RecentChangesPage : Inherits Page
                 Case "block"
                     LogPage.Action = "封禁了"
                     Dim expiry As DateTimeOffset
-                    ' A missing "expiry" parameter becomes an empty token, so TryParse fails and
-                    ' the block is described as indefinite, as is any value that is not a date.
-                    If DateTimeOffset.TryParse(CStr(If(data.Parameters("expiry"), CType("", Newtonsoft.Json.Linq.JToken))), expiry) Then
+                    ' An indefinite block has no "expiry" parameter, which becomes an empty token, so
+                    ' TryParse fails and the block is described as indefinite, as is any value that
+                    ' is not a date.
+                    If DateTimeOffset.TryParse(CStr(If(data.Parameters.ContainsKey("expiry"), data.Parameters("expiry"), CType("", Newtonsoft.Json.Linq.JToken))), expiry) Then
                         ' The span is measured from now, not from the time of the log entry, so
                         ' the same entry shows a shorter duration the later it is viewed.
                         Dim span = expiry - DateTimeOffset.Now
@@ -234,7 +235,7 @@ Public Class RecentChangesPage : Inherits Page
                     LogPage.Action = "更改了"
                     LogPage.TextAfterTarget = "的封禁设置，"
                     Dim expiry As DateTimeOffset
-                    If DateTimeOffset.TryParse(CStr(If(data.Parameters("expiry"), CType("", Newtonsoft.Json.Linq.JToken))), expiry) Then
+                    If DateTimeOffset.TryParse(CStr(If(data.Parameters.ContainsKey("expiry"), data.Parameters("expiry"), CType("", Newtonsoft.Json.Linq.JToken))), expiry) Then
                         Dim span = expiry - DateTimeOffset.Now
                         LogPage.TextAfterTarget += "持续时间为" & LocalizedBanExpiry(span)
                     Else
