@@ -157,7 +157,8 @@ Public Class RevisionsListProvider
         Return Await Me.QueryAsync(params, token)
     End Function
     ''' <summary>
-    ''' Expects query.pages to be a JSON array; missing pages are logged and left out of the result.
+    ''' Expects query.pages to be a JSON array; missing pages are logged and left out of the result,
+    ''' and a page with no revision inside the filters adds none.
     ''' </summary>
     Private Async Function ParseDataAsync(dataToken As JToken) As Task(Of ReadOnlyCollection(Of Revision))
         Dim cnt = dataToken("query")("pages").ToString()
@@ -171,7 +172,7 @@ Public Class RevisionsListProvider
                 My.Application.Log.WriteEntry(page.Title & "页面不存在。")
                 Continue For
             End If
-            result.AddRange(page.Revisions)
+            If page.Revisions IsNot Nothing Then result.AddRange(page.Revisions)
         Next
         Return result.AsReadOnly()
     End Function

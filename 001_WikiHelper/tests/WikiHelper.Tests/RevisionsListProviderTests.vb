@@ -44,5 +44,8 @@ Public Class RevisionsListProviderTests
         Assert.All(notAdmin, Sub(rev) Assert.Equal("Editor", rev.Editor))
         Dim sinceYesterday = Await New RevisionsListProvider(site) With {.RevisionEnd = Date.Now.AddDays(-1)}.GetRevisionsAsync(CancellationToken.None, "Sandbox")
         Assert.Equal(4, sinceYesterday.Count)
+        ' A filter that matches no revision of an existing page gives an empty result.
+        Dim beforeLastYear = Await New RevisionsListProvider(site) With {.RevisionStart = Date.Now.AddYears(-1)}.GetRevisionsAsync(CancellationToken.None, "Sandbox")
+        Assert.Empty(beforeLastYear)
     End Function
 End Class
