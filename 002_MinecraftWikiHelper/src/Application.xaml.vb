@@ -37,6 +37,7 @@ Public Class Application
             e.Dispatcher.BeginInvokeShutdown(System.Windows.Threading.DispatcherPriority.Normal)
         Else
             ShowErrMsg(e.Exception.Message)
+            e.Handled = True
         End If
     End Sub
 

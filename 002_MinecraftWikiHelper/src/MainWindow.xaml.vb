@@ -90,11 +90,9 @@ Public Class MainWindow
     Private Async Sub MainWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         Dim grassImage = Imaging.CreateBitmapSourceFromHBitmap(My.Resources.Grass.GetHbitmap, IntPtr.Zero, Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions)
         Icon = grassImage
-        ' Connect catches its own errors, so the steps below run whether or not the connection
+        ' Connect catches its own errors, so the timer below is made whether or not the connection
         ' succeeded.
         Await Connect()
-        My.MyWpfExtension.Application.Properties("rc") = New ListProviders.RecentChangesListProvider(mwSite)
-        SetValue(RcInstancePropertyKey, My.Application.Properties("rc"))
         ' A new DispatcherTimer starts disabled. Thirty seconds matches the interval slider's
         ' default.
         Dim rcTimer As New Threading.DispatcherTimer With {.Interval = TimeSpan.FromSeconds(30)}
@@ -116,6 +114,8 @@ Public Class MainWindow
             mwSite = Await WikiSite.CreateAsync(mwClient, New Uri("https://minecraft-zh.gamepedia.com/api.php?"))
             My.MyWpfExtension.Log.WriteEntry("连接成功。")
             SetValue(AppSitePropertyKey, mwSite)
+            My.MyWpfExtension.Application.Properties("rc") = New ListProviders.RecentChangesListProvider(mwSite)
+            SetValue(RcInstancePropertyKey, My.Application.Properties("rc"))
         Catch ex As Exception
             ExceptionInfo = ex.Message
             My.MyWpfExtension.Log.WriteEntry("连接失败，" & ex.Message, TraceEventType.Error)
@@ -157,7 +157,7 @@ Public Class MainWindow
     End Sub
 
     Private Async Sub Account_Executed(sender As Object, e As ExecutedRoutedEventArgs)
-        If mwSite.IsInitalized Then
+        If mwSite IsNot Nothing AndAlso mwSite.IsInitalized Then
             If mwSite.CurrentUserInfo.IsAnonymous Then
                 Dim loginOptions As New LoginDialogSettings With {
                     .AffirmativeButtonText = "登录",
