@@ -27,6 +27,7 @@ Inherits Exception
     ''' A null inner exception is rejected; code and path are set to empty strings.
     ''' </summary>
     Public Sub New(ByVal message As String, ByVal innerException As Exception)
+        MyBase.New(message, innerException)
         If (innerException Is Nothing) Then
             Throw New ArgumentNullException("innerException")
         End If
@@ -38,18 +39,25 @@ Inherits Exception
 
     Protected Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
         MyBase.New(info, context)
+        msg = info.GetString("ApiException.Message")
+        code = info.GetString("ApiException.ErrorCode")
+        errpath = info.GetString("ApiException.Path")
+        innerexc = InnerException
     End Sub
 
     Public Overrides Sub GetObjectData(ByVal info As SerializationInfo, ByVal context As StreamingContext)
         MyBase.GetObjectData(info, context)
+        info.AddValue("ApiException.Message", msg)
+        info.AddValue("ApiException.ErrorCode", code)
+        info.AddValue("ApiException.Path", errpath)
     End Sub
 
     ''' <summary>
-    ''' Returns the inner exception given to the two-argument constructor, and Nothing for the other
-    ''' constructors.
+    ''' Returns the root of the inner exception given to the two-argument constructor, and this
+    ''' exception for the other constructors.
     ''' </summary>
     Public Overrides Function GetBaseException() As Exception
-        Return innerexc
+        Return If(innerexc?.GetBaseException(), Me)
     End Function
 
     Public Overrides ReadOnly Property Message As String

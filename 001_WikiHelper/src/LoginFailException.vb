@@ -16,6 +16,7 @@ Public Class LoginFailException
         msg = message
     End Sub
     Public Sub New(message As String, innerException As Exception)
+        MyBase.New(message, innerException)
         ' The two-argument form requires an inner exception; pass Nothing and it throws
         ' ArgumentNullException.
         If innerException Is Nothing Then
@@ -26,6 +27,8 @@ Public Class LoginFailException
     End Sub
     Protected Sub New(info As SerializationInfo, context As StreamingContext)
         MyBase.New(info, context)
+        msg = info.GetString("LoginFailException.Message")
+        innerExc = InnerException
     End Sub
     Public Overrides ReadOnly Property Message As String
         Get
@@ -33,13 +36,14 @@ Public Class LoginFailException
         End Get
     End Property
     ''' <summary>
-    ''' Returns the exception given to the two-argument constructor, or Nothing for the other
-    ''' constructors.
+    ''' Returns the root of the exception given to the two-argument constructor, or this exception
+    ''' for the other constructors.
     ''' </summary>
     Public Overrides Function GetBaseException() As Exception
-        Return innerExc
+        Return If(innerExc?.GetBaseException(), Me)
     End Function
     Public Overrides Sub GetObjectData(info As SerializationInfo, context As StreamingContext)
         MyBase.GetObjectData(info, context)
+        info.AddValue("LoginFailException.Message", msg)
     End Sub
 End Class

@@ -10,6 +10,7 @@
     End Sub
 
     Public Sub New(message As String, innerException As Exception)
+        MyBase.New(message, innerException)
         ' This overload requires an inner exception. Use the one-argument constructor when there
         ' is none.
         If innerException Is Nothing Then
@@ -21,6 +22,8 @@
 
     Protected Sub New(info As System.Runtime.Serialization.SerializationInfo, context As System.Runtime.Serialization.StreamingContext)
         MyBase.New(info, context)
+        msg = info.GetString("SiteUnitalizedException.Message")
+        innerExc = InnerException
     End Sub
 
     Private msg As String
@@ -32,13 +35,14 @@
     End Property
 
     ''' <summary>
-    ''' Returns the stored inner exception, or Nothing, not this instance.
+    ''' Returns the root of the stored inner exception, or this instance when there is none.
     ''' </summary>
     Public Overrides Function GetBaseException() As Exception
-        Return innerExc
+        Return If(innerExc?.GetBaseException(), Me)
     End Function
 
     Public Overrides Sub GetObjectData(info As System.Runtime.Serialization.SerializationInfo, context As System.Runtime.Serialization.StreamingContext)
         MyBase.GetObjectData(info, context)
+        info.AddValue("SiteUnitalizedException.Message", msg)
     End Sub
 End Class

@@ -29,6 +29,7 @@ Public Class LoginTests
         Dim site = Await ConnectAsync()
         Dim ex = Await Assert.ThrowsAsync(Of LoginFailException)(Function() site.LoginAsync(SysopBot, "not-the-password"))
         Assert.EndsWith("Incorrect username or password entered. Please try again.", ex.Message)
+        Assert.Same(ex, ex.GetBaseException())
         Assert.True(site.CurrentUserInfo.IsAnonymous)
     End Function
 
