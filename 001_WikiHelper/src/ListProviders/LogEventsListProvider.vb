@@ -104,7 +104,7 @@ Public Class LogEventsListProvider
         ' Cleared before the request so a failed request leaves CanContinue false.
         lecontinue = ""
         paramhashcodelast = 0
-        Dim query As Newtonsoft.Json.Linq.JToken = Await lesite.BaseClient.GetAsync(lesite.ApiUri, "get-logs", "query", GetParameters(False))
+        Dim query As Newtonsoft.Json.Linq.JToken = Await lesite.BaseClient.GetAsync(lesite.ApiUri, "get-logs", "query", GetParameters(False), token)
         ' The last page has no continue object, which leaves lecontinue empty.
         lecontinue = CStr(query("continue")?("lecontinue"))
         paramhashcodelast = ParametersHashCode
@@ -119,7 +119,7 @@ Public Class LogEventsListProvider
     Public Async Function NextAsync(token As Threading.CancellationToken) As Task(Of ObjectModel.ReadOnlyCollection(Of LogEventEntry))
         ' Without a usable token this fetches the first page again instead of the next one.
         If Not CanContinue Then Return Await QueryAsync(token)
-        Dim query As Newtonsoft.Json.Linq.JToken = Await lesite.BaseClient.GetAsync(lesite.ApiUri, "get-logs-continued", "query", GetParameters(True))
+        Dim query As Newtonsoft.Json.Linq.JToken = Await lesite.BaseClient.GetAsync(lesite.ApiUri, "get-logs-continued", "query", GetParameters(True), token)
         lecontinue = CStr(query("continue")?("lecontinue"))
         paramhashcodelast = ParametersHashCode
         Return JsonConvert.DeserializeObject(Of ObjectModel.ReadOnlyCollection(Of LogEventEntry))(query("query")("logevents").ToString, lesite.DefaultSerializerSettings)

@@ -357,8 +357,8 @@ Public Class RecentChangeEntry
             If Not HasTags Then Return ""
             Dim myret As String = ""
             For Each tmpitem In Tags
-                ' The result depends only on the tag count: three tags give "tag tag tag ".
-                myret &= "tag" & Space(1)
+                ' Each tag name is followed by a space: tags a and b give "a b ".
+                myret &= tmpitem & Space(1)
             Next
             Return myret
         End Get

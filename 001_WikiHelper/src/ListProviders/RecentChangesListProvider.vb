@@ -74,14 +74,16 @@ Public Class RecentChangesListProvider
                 rd.Add("rcshow", rcs)
             End If
             Dim iue_regex As New Regex(Me.rcsite.CurrentSiteInfo.InvalidUserNameExpression)
-            ' This overwrites the public ExcludeUser property, so the current user name stays
-            ' there for later calls even after the flag is cleared.
+            ' The current user stands in for ExcludeUser while the flag is set; the property itself
+            ' is left as the caller set it.
+            Dim excluded As String = Me.ExcludeUser
             If Me.IsMyEditsExcluded Then
-                ExcludeUser = Me.rcsite.CurrentUserInfo.Name
+                excluded = Me.rcsite.CurrentUserInfo.Name
             End If
-            ' ExcludeUser takes precedence, and IncludeOnly is sent only when no user is excluded.
-            If Me.ExcludeUser <> "" Then
-                rd.Add("rcexcludeuser", Me.ExcludeUser)
+            ' The excluded user takes precedence, and IncludeOnly is sent only when no user is
+            ' excluded.
+            If excluded <> "" Then
+                rd.Add("rcexcludeuser", excluded)
             ElseIf Me.IncludeOnly <> "" Then
                 rd.Add("rcuser", Me.IncludeOnly)
             End If

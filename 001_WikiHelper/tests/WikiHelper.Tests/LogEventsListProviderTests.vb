@@ -19,6 +19,8 @@ Public Class LogEventsListProviderTests
         Dim all = Await provider.QueryAsync()
         Assert.False(provider.CanContinue)
         Assert.Contains(all, Function(entry) entry.LogType = "block" AndAlso entry.Title = "User:" & BlockedUser AndAlso entry.Executer = "Admin")
+        ' A cancelled token stops the request.
+        Await Assert.ThrowsAnyAsync(Of OperationCanceledException)(Function() provider.QueryAsync(New Threading.CancellationToken(True)))
     End Function
 
     <Fact>

@@ -23,15 +23,28 @@ Public Class RecentChangesListProviderTests
         Dim notEditor = Await New RecentChangesListProvider(sysop) With {.ExcludeUser = "Editor"}.PullRecentChangesAsync()
         Assert.NotEmpty(notEditor)
         Assert.DoesNotContain(notEditor, Function(entry) entry.User = "Editor")
-        Dim notMine = Await New RecentChangesListProvider(sysop) With {.IsMyEditsExcluded = True}.PullRecentChangesAsync()
+        Dim mine As New RecentChangesListProvider(sysop) With {.IsMyEditsExcluded = True}
+        Dim notMine = Await mine.PullRecentChangesAsync()
         Assert.NotEmpty(notMine)
         Assert.DoesNotContain(notMine, Function(entry) entry.User = "Admin")
+        ' With the flag cleared, the same provider no longer excludes the current user.
+        mine.IsMyEditsExcluded = False
+        mine.IncludeOnly = "Admin"
+        Dim onlyMine = Await mine.PullRecentChangesAsync()
+        Assert.NotEmpty(onlyMine)
+        Assert.All(onlyMine, Sub(entry) Assert.Equal("Admin", entry.User))
 
         Dim provider As New RecentChangesListProvider(sysop) With {.Limit = 3}
         Assert.Equal(3, (Await provider.PullRecentChangesAsync()).Count)
         Assert.Throws(Of ArgumentOutOfRangeException)(Sub() provider.Limit = 0)
         Assert.Throws(Of ArgumentOutOfRangeException)(Sub() provider.Limit = 501)
     End Function
+
+    <Fact>
+    Public Sub TagStringListsTheTagNames()
+        Dim entry = Newtonsoft.Json.JsonConvert.DeserializeObject(Of RecentChangeEntry)("{""type"": ""edit"", ""tags"": [""mw-replace"", ""mw-undo""]}")
+        Assert.Equal("mw-replace mw-undo ", entry.TagString)
+    End Sub
 
     <Fact>
     Public Async Function UnpatrolledOnlyGivesAPatrollerTheUnpatrolledEdits() As Task
