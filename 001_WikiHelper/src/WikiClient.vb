@@ -13,7 +13,6 @@ Public Class WikiClient
 
     Private client As HttpClient
     Private clientHandler As HttpClientHandler
-    Private requestsw As Stopwatch
     ''' <summary>
     ''' Appended after the caller's parameters in every GET query. The POST dictionary repeats these
     ''' same values, so change both together, and keep formatversion equal to CurrentFormatVersion.
@@ -35,7 +34,6 @@ Public Class WikiClient
             ' handler that has not been used yet.
             clientHandler.AutomaticDecompression = DecompressionMethods.GZip
         End If
-        requestsw = New Stopwatch()
     End Sub
 
     ''' <summary>
@@ -49,7 +47,6 @@ Public Class WikiClient
             .AllowAutoRedirect = True
         }
         client = New HttpClient(clientHandler)
-        requestsw = New Stopwatch
     End Sub
 
 #Region "IDisposable Support"
@@ -218,9 +215,9 @@ Public Class WikiClient
         End If
         Dim uriProcessed As New Uri(strBase)
         My.Application.Log.WriteEntry("正在处理请求" & id & "...", TraceEventType.Verbose)
+        ' Each request has its own stopwatch, so requests running at once time only themselves.
+        Dim requestsw As New Stopwatch()
         Try
-            ' The stopwatch is shared by the instance. Finally resets it, so the next request
-            ' starts from zero even after a failure.
             requestsw.Start()
             Dim token1 As JToken
             Using resp = Await client.GetAsync(uriProcessed, token)
@@ -293,6 +290,7 @@ Public Class WikiClient
         End If
         Dim uriProcessed As New Uri(strBase)
         My.Application.Log.WriteEntry("正在处理请求" & id & "...", TraceEventType.Verbose)
+        Dim requestsw As New Stopwatch()
         Try
             requestsw.Start()
             ' The From initializer calls Add, which throws ArgumentException if parameters already

@@ -183,7 +183,7 @@ Public Class WikiSite
         }
         My.Application.Log.WriteEntry("正在刷新当前用户信息...")
         Dim resultToken = (Await BaseClient.GetAsync(ApiUri, "refresh-current-user-info",
-                                                     "query", ToReadOnlyDictionary(param)))
+                                                     "query", ToReadOnlyDictionary(param), token))
         uinfo = JsonConvert.DeserializeObject(Of UserInfo)(resultToken.Item("query").Item("userinfo").ToString, sersetting)
         My.Application.Log.WriteEntry("刷新完成。")
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("CurrentUserInfo"))
@@ -230,18 +230,18 @@ Public Class WikiSite
     End Function
 
     Public Async Function LogOutAsync(token As CancellationToken) As Task
+        ' This is cleared while still logged in, because the setter ignores changes once the user
+        ' is anonymous.
+        AutoRefreshInfo = False
         ' Logging out is POSTed with a csrf token, checked and refreshed first as in PatrolAsync.
         If Not Await TokenManager.CheckTokenAsync(WikiTokenType.Csrf, token) Then Await TokenManager.RefreshTokenAsync(WikiTokenType.Csrf, token)
         Dim param As New Dictionary(Of String, String) From {{"token", TokenManager(WikiTokenType.Csrf)}}
         Await BaseClient.PostAsync(ApiUri, "logout", "logout", ToReadOnlyDictionary(param), token)
         ' The refresh makes CurrentUserInfo reflect the logged-out, anonymous state.
-        Await RefreshCurrentUserInfoAsync()
+        Await RefreshCurrentUserInfoAsync(token)
     End Function
 
     Public Async Function LogOutAsync() As Task
-        ' This is cleared while still logged in, because the setter ignores changes once the user
-        ' is anonymous.
-        AutoRefreshInfo = False
         Await LogOutAsync(CancellationToken.None)
     End Function
 
