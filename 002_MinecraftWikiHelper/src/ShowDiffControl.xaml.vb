@@ -72,7 +72,8 @@ Public Class ShowDiffControl
     Private Shared Async Sub DifferenceText_Changed(ByVal sender As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
         Dim thisControl = CType(sender, ShowDiffControl)
         ' Both panes are emptied first so a new value replaces the old diff. A blank value leaves
-        ' them empty.
+        ' them empty, and a parse of an earlier value that is still loading adds nothing.
+        thisControl.changeCount += 1
         thisControl.OriginalTextPanel.Children.Clear()
         thisControl.EditedTextPanel.Children.Clear()
         Dim text As String = e.NewValue
@@ -87,6 +88,12 @@ Public Class ShowDiffControl
 
     End Sub
 
+    ''' <summary>
+    ''' Counts the DifferenceText changes, so a parse can tell that a newer value has replaced its
+    ''' own.
+    ''' </summary>
+    Private changeCount As Integer
+
     Public Shared ReadOnly DifferenceTextProperty As DependencyProperty = DependencyProperty.Register("DifferenceText", GetType(String), GetType(ShowDiffControl),
         New PropertyMetadata(Nothing, AddressOf DifferenceText_Changed))
 
@@ -98,9 +105,13 @@ Public Class ShowDiffControl
         Dim doc As New HtmlDocument()
         ' Only the parse runs on a pool thread. The TextBlocks are built after the Await, on the
         ' UI thread that set the property.
+        Dim change = changeCount
         Await Task.Run(Sub() doc.LoadHtml(text))
+        If change <> changeCount Then Return
 
         Dim trlist As HtmlNodeCollection = doc.DocumentNode.SelectNodes(".//tr")
+        ' A diff with no rows, such as that of two identical revisions, shows nothing.
+        If trlist Is Nothing Then Return
         For Each tr In trlist
             Dim leftTextBlock As TextBlock = GetTextBlock()
             Dim rightTextBlock As TextBlock = GetTextBlock()
@@ -157,9 +168,9 @@ Public Class ShowDiffControl
     End Function
 
     Private Sub ScrollViewer_ScrollChanged(ByVal sender As Object, ByVal e As ScrollChangedEventArgs)
-        ' Offsets are copied to the other pane so both scroll together. An event with both offsets
-        ' at zero is not mirrored.
-        If e.VerticalOffset <> 0.0 OrElse e.HorizontalOffset <> 0.0 Then
+        ' Offsets are copied to the other pane so both scroll together, back to zero too. An event
+        ' that moved neither offset, such as a change of the content's size, is not mirrored.
+        If e.VerticalChange <> 0.0 OrElse e.HorizontalChange <> 0.0 Then
             Dim senderScrollViewer = CType(sender, ScrollViewer)
             If LeftScrollViewer.Equals(senderScrollViewer) Then
                 With RightScrollViewer
