@@ -219,9 +219,9 @@ Public Class RecentChangesPage : Inherits Page
                     ' TryParse fails and the block is described as indefinite, as is any value that
                     ' is not a date.
                     If DateTimeOffset.TryParse(CStr(If(data.Parameters.ContainsKey("expiry"), data.Parameters("expiry"), CType("", Newtonsoft.Json.Linq.JToken))), expiry) Then
-                        ' The span is measured from now, not from the time of the log entry, so
-                        ' the same entry shows a shorter duration the later it is viewed.
-                        Dim span = expiry - DateTimeOffset.Now
+                        ' The span is measured from the time of the log entry, so it is the
+                        ' duration the block was given however late it is viewed.
+                        Dim span = expiry - data.Date
                         LogPage.TextAfterTarget = "，持续时间为" & LocalizedBanExpiry(span)
                     Else
                         LogPage.TextAfterTarget = "，持续时间为无限期"
@@ -236,7 +236,7 @@ Public Class RecentChangesPage : Inherits Page
                     LogPage.TextAfterTarget = "的封禁设置，"
                     Dim expiry As DateTimeOffset
                     If DateTimeOffset.TryParse(CStr(If(data.Parameters.ContainsKey("expiry"), data.Parameters("expiry"), CType("", Newtonsoft.Json.Linq.JToken))), expiry) Then
-                        Dim span = expiry - DateTimeOffset.Now
+                        Dim span = expiry - data.Date
                         LogPage.TextAfterTarget += "持续时间为" & LocalizedBanExpiry(span)
                     Else
                         LogPage.TextAfterTarget += "持续时间为无限期"
@@ -268,14 +268,14 @@ Public Class RecentChangesPage : Inherits Page
                     LogPage.Action = "还原页面"
                     Dim revCount = CInt(data.Parameters("count")("revisions"))
                     Dim fileCount = CInt(data.Parameters("count")("files"))
-                    LogPage.TextAfterTarget = "（"
+                    ' The counts that are not zero go in parentheses, joined by 和 when both are.
                     If revCount > 0 Then
                         LogPage.TextAfterTarget += revCount.ToString & "个版本"
                     End If
                     If fileCount > 0 Then
-                        LogPage.TextAfterTarget += "和" & fileCount.ToString & "个文件"
+                        LogPage.TextAfterTarget += If(revCount > 0, "和", "") & fileCount.ToString & "个文件"
                     End If
-                    LogPage.TextAfterTarget += "）"
+                    If revCount > 0 OrElse fileCount > 0 Then LogPage.TextAfterTarget = "（" & LogPage.TextAfterTarget & "）"
                     ' Only restore re-enables the target link; the other delete actions keep it
                     ' disabled.
                     LogPage.IsTargetLinkUnavaliable = False
@@ -469,16 +469,15 @@ Public Class RecentChangesPage : Inherits Page
         End If
         Dim lockTaken As Boolean
         Call rcLock.TryEnter(lockTaken)
-        If lockTaken Then
-            ' The list is cleared only once the lock is taken, so a skipped refresh leaves the
-            ' current entries on screen.
-            obdata.Clear()
-        Else
+        If Not lockTaken Then
             Exit Function
         End If
         Try
             My.Log.WriteEntry("正在拉取最近更改...")
             Dim data0 = Await rcInstance.PullRecentChangesAsync
+            ' The list is cleared only once the lock is taken and the pull has succeeded, so a
+            ' skipped or failed refresh leaves the current entries on screen.
+            obdata.Clear()
             Dim data As Object
             ' Groups either by the local calendar day, named without leading zeros (yyyy年M月d日), or
             ' by user name.
@@ -642,6 +641,9 @@ Public Class RecentChangesPage : Inherits Page
     Private Async Sub RcEntryTarget_Executed(sender As Object, e As ExecutedRoutedEventArgs)
         Dim para = DirectCast(e.Parameter, LogViewEntry)
         Dim tartext = para.Target
+        ' Block and rights entries show the user name without its namespace; the link opens the
+        ' user page.
+        If para.OriginalData.LogType = "block" OrElse para.OriginalData.LogType = "rights" Then tartext = para.OriginalData.Title
         Dim settings As New MetroDialogSettings With {
             .AffirmativeButtonText = "是",
             .NegativeButtonText = "否"
@@ -649,7 +651,7 @@ Public Class RecentChangesPage : Inherits Page
         Dim result = Await DialogManager.ShowMessageAsync(AppMainWindow, "打开外部程序", My.Application.Info.Title & "需要打开外部浏览器以查看" & tartext & vbCrLf & "是否继续？", MessageDialogStyle.AffirmativeAndNegative, settings)
         ' The browser opens only after the user picks 是.
         If result = MessageDialogResult.Affirmative Then
-            AppStartProcess("http://minecraft-zh.gamepedia.com/" & tartext)
+            AppStartProcess("http://minecraft-zh.gamepedia.com/index.php?title=" & Uri.EscapeDataString(tartext))
         End If
     End Sub
 
@@ -662,7 +664,7 @@ Public Class RecentChangesPage : Inherits Page
         }
         Dim result = Await DialogManager.ShowMessageAsync(AppMainWindow, "打开外部程序", My.Application.Info.Title & "需要打开外部浏览器以查看" & tartext & vbCrLf & "是否继续？", MessageDialogStyle.AffirmativeAndNegative, settings)
         If result = MessageDialogResult.Affirmative Then
-            AppStartProcess("http://minecraft-zh.gamepedia.com/" & tartext)
+            AppStartProcess("http://minecraft-zh.gamepedia.com/index.php?title=" & Uri.EscapeDataString(tartext))
         End If
     End Sub
 
