@@ -10,9 +10,10 @@ Public Class Application
 
     Private Sub Application_Exit(sender As Object, e As ExitEventArgs) Handles Me.Exit
         Dim jsonData As String
-        ' Cookies are saved only for a logged-in user; an anonymous session deletes any saved file
-        ' so the next start cannot restore an old login.
-        If mwSite.CurrentUserInfo.IsAnonymous = False Then
+        ' Cookies are saved for a logged-in user, and saved again as loaded when the wiki was never
+        ' reached; an anonymous session deletes any saved file so the next start cannot restore an
+        ' old login.
+        If mwSite Is Nothing OrElse mwSite.CurrentUserInfo.IsAnonymous = False Then
             '序列化Cookies
             jsonData = JsonConvert.SerializeObject(mwClient.Cookies.GetCookies(New Uri("https://minecraft-zh.gamepedia.com")))
             My.Computer.FileSystem.WriteAllText(My.Computer.FileSystem.CombinePath(My.Computer.FileSystem.CurrentDirectory, "UserData.json"), jsonData, False)

@@ -158,7 +158,7 @@ Public Class DiffViewPage
             ' undoafter is the older revision and undo the newer one. The edit form reverts the
             ' changes between them.
             AppStartProcess(
-                $"https://minecraft-zh.gamepedia.com/index.php?title={RcEntry.Title}&action=edit&undoafter={RcEntry.OldRevisionId.ToString()}&undo={RcEntry.RevisionId.ToString()}")
+                $"https://minecraft-zh.gamepedia.com/index.php?title={Uri.EscapeDataString(RcEntry.Title)}&action=edit&undoafter={RcEntry.OldRevisionId.ToString()}&undo={RcEntry.RevisionId.ToString()}")
         End If
     End Sub
 
@@ -171,7 +171,7 @@ Public Class DiffViewPage
         If msg = MessageDialogResult.Affirmative Then
             ' oldid opens the edit form at this revision's text, not at the latest one.
             AppStartProcess(
-                $"https://minecraft-zh.gamepedia.com/index.php?title={RcEntry.Title}&action=edit&oldid={RcEntry.RevisionId.ToString()}")
+                $"https://minecraft-zh.gamepedia.com/index.php?title={Uri.EscapeDataString(RcEntry.Title)}&action=edit&oldid={RcEntry.RevisionId.ToString()}")
         End If
     End Sub
 

@@ -87,8 +87,13 @@ Public Class MainWindow
         End If
     End Sub
 
+    Private Declare Function DeleteObject Lib "gdi32.dll" (hObject As IntPtr) As Boolean
+
     Private Async Sub MainWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-        Dim grassImage = Imaging.CreateBitmapSourceFromHBitmap(My.Resources.Grass.GetHbitmap, IntPtr.Zero, Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions)
+        Dim grassHandle = My.Resources.Grass.GetHbitmap
+        Dim grassImage = Imaging.CreateBitmapSourceFromHBitmap(grassHandle, IntPtr.Zero, Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions)
+        ' The image holds its own copy, so the GDI bitmap is freed at once.
+        DeleteObject(grassHandle)
         Icon = grassImage
         ' Connect catches its own errors, so the timer below is made whether or not the connection
         ' succeeded.
@@ -132,9 +137,9 @@ Public Class MainWindow
 
     Private Sub GoBack_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
         If AppFrame IsNot Nothing Then
-            ' Going back is blocked on the main page even when history exists. If AppFrame is
-            ' Nothing, CanExecute stays False.
-            e.CanExecute = AppFrame.NavigationService.CanGoBack AndAlso AppFrame.CurrentSource <> New Uri("MainPage.xaml", UriKind.Relative)
+            ' Going back is blocked on the main page, in either form of its URI, even when history
+            ' exists. If AppFrame is Nothing, CanExecute stays False.
+            e.CanExecute = AppFrame.NavigationService.CanGoBack AndAlso AppFrame.CurrentSource <> New Uri("MainPage.xaml", UriKind.Relative) AndAlso AppFrame.CurrentSource <> New Uri("MinecraftWikiHelper;component/MainPage.xaml", UriKind.Relative)
         End If
     End Sub
     Private Sub GoBack_Executed(sender As Object, e As ExecutedRoutedEventArgs)
