@@ -215,10 +215,9 @@ Public Class WikiClient
         End If
         Dim uriProcessed As New Uri(strBase)
         My.Application.Log.WriteEntry("正在处理请求" & id & "...", TraceEventType.Verbose)
-        ' Each request has its own stopwatch, so requests running at once time only themselves.
-        Dim requestsw As New Stopwatch()
         Try
-            requestsw.Start()
+            ' Each request has its own stopwatch, so requests running at once time only themselves.
+            Dim requestsw = Stopwatch.StartNew()
             Dim token1 As JToken
             Using resp = Await client.GetAsync(uriProcessed, token)
                 If resp.IsSuccessStatusCode = False Then
@@ -226,7 +225,7 @@ Public Class WikiClient
                     My.Application.Log.WriteEntry($"处理请求{id}时遇到网络错误（HTTP {resp.StatusCode}）。", TraceEventType.Error)
                 End If
                 ' This throws HttpRequestException. Neither Catch handles it, so it reaches the
-                ' caller after the Finally runs.
+                ' caller.
                 resp.EnsureSuccessStatusCode()
                 ' Checks cancellation after the headers arrive and before the body is read.
                 token.ThrowIfCancellationRequested()
@@ -236,8 +235,7 @@ Public Class WikiClient
                     End Using
                 End Using
             End Using
-            ' An API error thrown here skips Stop and the completion log, but the Finally still
-            ' resets the timer.
+            ' An API error thrown here skips Stop and the completion log.
             ValidateResult(token1)
             requestsw.Stop()
             My.Application.Log.WriteEntry("处理请求" & id & "完成。用时" & requestsw.Elapsed.ToString(), TraceEventType.Verbose)
@@ -251,8 +249,6 @@ Public Class WikiClient
         Catch ex As OperationCanceledException
             My.Application.Log.WriteEntry(id & "请求已被用户取消。")
             Throw
-        Finally
-            requestsw.Reset()
         End Try
     End Function
 
@@ -290,9 +286,8 @@ Public Class WikiClient
         End If
         Dim uriProcessed As New Uri(strBase)
         My.Application.Log.WriteEntry("正在处理请求" & id & "...", TraceEventType.Verbose)
-        Dim requestsw As New Stopwatch()
         Try
-            requestsw.Start()
+            Dim requestsw = Stopwatch.StartNew()
             ' The From initializer calls Add, which throws ArgumentException if parameters already
             ' has any of these keys, such as "action" or "format".
             Dim finalParams As New Dictionary(Of String, String)(parameters) From {
@@ -332,8 +327,6 @@ Public Class WikiClient
         Catch ex As OperationCanceledException
             My.Application.Log.WriteEntry(id & "请求已被用户取消。")
             Throw
-        Finally
-            requestsw.Reset()
         End Try
     End Function
 
