@@ -101,10 +101,10 @@ Public Class TokenManager
         }
         My.Application.Log.WriteEntry($"正在验证 {mwTokenType} token的有效性...")
         Dim result As JToken = Await mwsite.BaseClient.GetAsync(mwsite.ApiUri, "check-token", "checktoken", query.ToReadOnlyDictionary(), token)
-        Dim value2 As String = CStr(result("checktoken")("result"))
-        My.Application.Log.WriteEntry($"验证完成，结果：{value2}")
+        Dim checkResult As String = CStr(result("checktoken")("result"))
+        My.Application.Log.WriteEntry($"验证完成，结果：{checkResult}")
         ' Any result other than exactly "valid" returns False.
-        Return value2 = "valid"
+        Return checkResult = "valid"
     End Function
     ''' <summary>
     ''' 用同步上下文检查指定类型的token是否有效。

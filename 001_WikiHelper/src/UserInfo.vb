@@ -24,10 +24,10 @@ Imports Newtonsoft.Json
         End Set
     End Property
 
-    <JsonProperty("name")> Private n As String
-    <JsonProperty("groups")> Private gs As ReadOnlyCollection(Of String)
+    <JsonProperty("name")> Private userName As String
+    <JsonProperty("groups")> Private groupNames As ReadOnlyCollection(Of String)
     <JsonProperty> Private rights As ReadOnlyCollection(Of String)
-    <JsonProperty("editcount")> Private ec As Integer
+    <JsonProperty("editcount")> Private edits As Integer
     <JsonProperty> Private centralids As ReadOnlyDictionary(Of String, Integer)
     Private unreadmsgcount As Integer
     ''' <summary>
@@ -62,7 +62,6 @@ Imports Newtonsoft.Json
     <JsonProperty("blockedby")> Private bby As String
     <JsonProperty("blockedbyid")> Private bbyid As Integer
     <JsonProperty("blockedtimestamp")> Private btimestamp As DateTimeOffset
-    Private toffset As TimeSpan
     <JsonProperty("blockreason")> Private whytoblock As String
     <JsonProperty("blockexpiry")>
     Private WriteOnly Property BlockExpiryString As String
@@ -88,14 +87,15 @@ Imports Newtonsoft.Json
 
     Public ReadOnly Property Name() As String
         Get
-            Return n
+            Return userName
         End Get
     End Property
 
     Public Function IsInGroup(ByVal groupName As String) As Boolean
-        ' gs is Nothing when the reply has no groups, and this then throws NullReferenceException.
-        ' HasRight and GetCentralId depend on rights and centralids in the same way.
-        Return gs.Contains(groupName)
+        ' groupNames is Nothing when the reply has no groups, and this then throws
+        ' NullReferenceException. HasRight and GetCentralId depend on rights and centralids in the
+        ' same way.
+        Return groupNames.Contains(groupName)
     End Function
 
     Public Function HasRight(ByVal rightName As String) As Boolean
@@ -108,7 +108,7 @@ Imports Newtonsoft.Json
 
     Public ReadOnly Property EditCount() As Integer
         Get
-            Return ec
+            Return edits
         End Get
     End Property
 
@@ -190,7 +190,7 @@ Imports Newtonsoft.Json
 
     Public ReadOnly Property Groups() As ReadOnlyCollection(Of String)
         Get
-            Return gs
+            Return groupNames
         End Get
     End Property
 End Class

@@ -163,7 +163,7 @@ Public Class WikiClient
     Private Shared Sub ValidateResult(resToken As JToken)
         Try
             Dim errorNode = resToken("errors")
-            If errorNode Is Nothing = False Then
+            If errorNode IsNot Nothing Then
                 ' 首先尝试作为包含多个错误的JsonArray解析
                 Dim errList = JsonConvert.DeserializeObject(Of ReadOnlyCollection(Of JsonErrData))(errorNode.ToString())
                 ' Exactly one error becomes an ApiException. Any other count, including an empty
@@ -180,7 +180,7 @@ Public Class WikiClient
                 End If
             End If
             Dim warnNode = resToken("warnings")
-            If warnNode Is Nothing = False Then
+            If warnNode IsNot Nothing Then
                 My.Application.Log.WriteEntry("---- API 返回了下列警告 ----", TraceEventType.Warning)
                 For Each item In warnNode
                     Dim data = JsonConvert.DeserializeObject(Of JsonWarningData)(item.ToString())
@@ -218,7 +218,7 @@ Public Class WikiClient
         Try
             ' Each request has its own stopwatch, so requests running at once time only themselves.
             Dim requestsw = Stopwatch.StartNew()
-            Dim token1 As JToken
+            Dim result As JToken
             Using resp = Await client.GetAsync(uriProcessed, token)
                 If resp.IsSuccessStatusCode = False Then
                     ' 此处 "遇到" 并不表示语句已被执行，只是说明着到达了该代码处
@@ -231,15 +231,15 @@ Public Class WikiClient
                 token.ThrowIfCancellationRequested()
                 Using sr As New IO.StreamReader(Await resp.Content.ReadAsStreamAsync())
                     Using jr As New JsonTextReader(sr)
-                        token1 = Await JToken.LoadAsync(jr, token)
+                        result = Await JToken.LoadAsync(jr, token)
                     End Using
                 End Using
             End Using
             ' An API error thrown here skips Stop and the completion log.
-            ValidateResult(token1)
+            ValidateResult(result)
             requestsw.Stop()
             My.Application.Log.WriteEntry("处理请求" & id & "完成。用时" & requestsw.Elapsed.ToString(), TraceEventType.Verbose)
-            Return token1
+            Return result
         Catch ex As JsonException
             ' 此处 "API" 即可以是直接进行的HTTP请求，亦可以是封装过的候选
             ' 无论如何，这本身不是由用户引起的错误，因此理应与无效数据（用户问题）相区别
@@ -260,8 +260,7 @@ Public Class WikiClient
     ''' <returns>用于写入响应正文的异步任务。</returns>
     Public Async Function GetAsync(uri As Uri, id As String, action As String, parameters As ReadOnlyDictionary(Of String, String)) As Task(Of JToken)
         ' Same as the overload above, but the request cannot be cancelled.
-        Dim token = Await GetAsync(uri, id, action, parameters, CancellationToken.None)
-        Return token
+        Return Await GetAsync(uri, id, action, parameters, CancellationToken.None)
     End Function
 #End Region
 
@@ -298,7 +297,7 @@ Public Class WikiClient
                 {"curtimestamp", ""},
                 {"errorformat", "plaintext"}
             }
-            Dim tokenFinal As JToken
+            Dim result As JToken
             Using content As New FormUrlEncodedContent(finalParams)
                 Using resp = Await client.PostAsync(uri, content, token)
                     If resp.IsSuccessStatusCode = False Then
@@ -309,16 +308,16 @@ Public Class WikiClient
                     token.ThrowIfCancellationRequested()
                     Using sr As New IO.StreamReader(Await resp.Content.ReadAsStreamAsync())
                         Using jr As New JsonTextReader(sr)
-                            tokenFinal = Await JToken.ReadFromAsync(jr, token)
+                            result = Await JToken.ReadFromAsync(jr, token)
                         End Using
                     End Using
                 End Using
             End Using
             ' API errors thrown here pass both Catch blocks and reach the caller.
-            ValidateResult(tokenFinal)
+            ValidateResult(result)
             requestsw.Stop()
             My.Application.Log.WriteEntry("处理请求 " & id & " 完成。用时 " & requestsw.Elapsed.ToString(), TraceEventType.Verbose)
-            Return tokenFinal
+            Return result
         Catch ex As JsonException
             ' 此处 "API" 即可以是直接进行的HTTP请求，亦可以是封装过的候选
             ' 无论如何，这本身不是由用户引起的错误，因此理应与无效数据（用户问题）相区别
@@ -337,8 +336,7 @@ Public Class WikiClient
     ''' <param name="parameters">POST 数据字典。</param>
     ''' <returns>用于写入响应正文的异步任务。</returns>
     Public Async Function PostAsync(uri As Uri, id As String, action As String, parameters As ReadOnlyDictionary(Of String, String)) As Task(Of JToken)
-        Dim token = Await PostAsync(uri, id, action, parameters, CancellationToken.None)
-        Return token
+        Return Await PostAsync(uri, id, action, parameters, CancellationToken.None)
     End Function
 #End Region
 End Class

@@ -14,7 +14,6 @@ Imports Newtonsoft.Json.Linq
 Public Class WikiSite
     Implements INotifyPropertyChanged
     Private sinfo As SiteInfo
-    Private toffsetspan As TimeSpan
     Private stat As WikiStatistic
     Private ns As ReadOnlyDictionary(Of Integer, NamespaceInfo)
     Private auri As Uri
@@ -138,35 +137,35 @@ Public Class WikiSite
                 {"siprop", "general|namespaces|statistics"},
                 {"uiprop", "groups|blockinfo|hasmsg|editcount|registrationdate|unreadcount|centralids|rights"}
             }
-            My.Application.Log.WriteEntry("正在连接" & Space(1) & apiUri.ToString & Space(1) & "...")
+            My.Application.Log.WriteEntry("正在连接 " & apiUri.ToString & " ...")
             Dim result = Await client.GetAsync(apiUri, "connect-wiki", "query", ToReadOnlyDictionary(param), token)
 
-            Dim raw As New WikiSite()
+            Dim site As New WikiSite()
             Dim serSetting As New JsonSerializerSettings With {
                 .DateFormatHandling = DateFormatHandling.IsoDateFormat,
                 .DateParseHandling = DateParseHandling.DateTimeOffset
             }
-            raw.sersetting = serSetting
+            site.sersetting = serSetting
             ' Site and user info are parsed with the date settings, so their dates become
             ' DateTimeOffset. Namespaces and statistics use the defaults.
-            raw.sinfo = JsonConvert.DeserializeObject(Of SiteInfo)(result.Item("query").Item("general").ToString, serSetting)
+            site.sinfo = JsonConvert.DeserializeObject(Of SiteInfo)(result.Item("query").Item("general").ToString, serSetting)
             ' The JSON object keys are namespace numbers such as "0" or "-1", and they are read as
             ' Integer keys.
-            raw.ns = Await Task.Run(Function() JsonConvert.DeserializeObject(Of ReadOnlyDictionary(Of Integer, NamespaceInfo))(result.Item("query").Item("namespaces").ToString))
-            raw.stat = JsonConvert.DeserializeObject(Of WikiStatistic)(result.Item("query").Item("statistics").ToString)
-            raw.BaseClient = client
-            raw.auri = apiUri
-            raw.uinfo = JsonConvert.DeserializeObject(Of UserInfo)(result.Item("query").Item("userinfo").ToString, serSetting)
+            site.ns = Await Task.Run(Function() JsonConvert.DeserializeObject(Of ReadOnlyDictionary(Of Integer, NamespaceInfo))(result.Item("query").Item("namespaces").ToString))
+            site.stat = JsonConvert.DeserializeObject(Of WikiStatistic)(result.Item("query").Item("statistics").ToString)
+            site.BaseClient = client
+            site.auri = apiUri
+            site.uinfo = JsonConvert.DeserializeObject(Of UserInfo)(result.Item("query").Item("userinfo").ToString, serSetting)
             ' The site is marked initialized before the token manager is built and fetches tokens.
             ' Any ThrowIfUninitalized check reached during FetchTokenAsync would otherwise throw.
-            raw.inited = True
-            raw.t_manager = New TokenManager(raw)
-            Await raw.TokenManager.FetchTokenAsync(token)
+            site.inited = True
+            site.t_manager = New TokenManager(site)
+            Await site.TokenManager.FetchTokenAsync(token)
 
-            My.Application.Log.WriteEntry("成功连接 " & raw.sinfo.Name & " (" & raw.sinfo.Id & ") [版本：" &
-                                          raw.sinfo.MediaWikiVersion & "]。")
-            My.Application.Log.WriteEntry(If(raw.uinfo.IsAnonymous, "当前未登录。", "当前登录：" & raw.uinfo.Name))
-            Return raw
+            My.Application.Log.WriteEntry("成功连接 " & site.sinfo.Name & " (" & site.sinfo.Id & ") [版本：" &
+                                          site.sinfo.MediaWikiVersion & "]。")
+            My.Application.Log.WriteEntry(If(site.uinfo.IsAnonymous, "当前未登录。", "当前登录：" & site.uinfo.Name))
+            Return site
         Catch ex As Exception
             My.Application.Log.WriteEntry("连接失败，" & ex.Message, Diagnostics.TraceEventType.Error)
             Throw
@@ -182,8 +181,8 @@ Public Class WikiSite
             {"uiprop", "groups|blockinfo|hasmsg|editcount|registrationdate|unreadcount|centralids|rights"}
         }
         My.Application.Log.WriteEntry("正在刷新当前用户信息...")
-        Dim resultToken = (Await BaseClient.GetAsync(ApiUri, "refresh-current-user-info",
-                                                     "query", ToReadOnlyDictionary(param), token))
+        Dim resultToken = Await BaseClient.GetAsync(ApiUri, "refresh-current-user-info",
+                                                    "query", ToReadOnlyDictionary(param), token)
         uinfo = JsonConvert.DeserializeObject(Of UserInfo)(resultToken.Item("query").Item("userinfo").ToString, sersetting)
         My.Application.Log.WriteEntry("刷新完成。")
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("CurrentUserInfo"))
@@ -208,7 +207,7 @@ Public Class WikiSite
             {"lgname", botName},
             {"lgpassword", botPassword}
         }
-        Dim resultToken = (Await BaseClient.PostAsync(ApiUri, "login", "login", ToReadOnlyDictionary(param), token))
+        Dim resultToken = Await BaseClient.PostAsync(ApiUri, "login", "login", ToReadOnlyDictionary(param), token)
         ' Any result other than "Success" throws, and the server's reason is appended to the
         ' message.
         If resultToken.Item("login").Item("result") <> "Success" Then
@@ -257,8 +256,8 @@ Public Class WikiSite
             {"ususers", userName}
         }
         My.Application.Log.WriteEntry("正在获取" & userName & "的用户信息...")
-        Dim resultToken = (Await BaseClient.GetAsync(auri, "get-user-info",
-                                                     "query", ToReadOnlyDictionary(param), token))
+        Dim resultToken = Await BaseClient.GetAsync(auri, "get-user-info",
+                                                    "query", ToReadOnlyDictionary(param), token)
         My.Application.Log.WriteEntry("信息获取完成。")
         ' Only one user is requested, so the first entry of the returned list is taken.
         Return JsonConvert.DeserializeObject(Of ReadOnlyCollection(Of UserInfo))(resultToken.Item("query").Item("users").ToString,
@@ -279,7 +278,7 @@ Public Class WikiSite
             {"fromrev", sf},
             {"torev", st}
         }
-        Dim resultToken = (Await BaseClient.GetAsync(ApiUri, "compare-" & sf & "-" & st, "compare", ToReadOnlyDictionary(param), token))
+        Dim resultToken = Await BaseClient.GetAsync(ApiUri, "compare-" & sf & "-" & st, "compare", ToReadOnlyDictionary(param), token)
         Return resultToken.Item("compare").Item("body")
 
     End Function
@@ -305,7 +304,7 @@ Public Class WikiSite
                 Await TokenManager.RefreshTokenAsync(WikiTokenType.Patrol, token)
             End If
             param.Add("token", TokenManager(WikiTokenType.Patrol))
-            Dim resultToken = (Await BaseClient.PostAsync(ApiUri, "patrol", "patrol", ToReadOnlyDictionary(param), token))
+            Await BaseClient.PostAsync(ApiUri, "patrol", "patrol", ToReadOnlyDictionary(param), token)
         Catch ex As ApiException
             ' A missing patrol right becomes a SecurityException. Every other API error is
             ' rethrown as is.
@@ -314,8 +313,6 @@ Public Class WikiSite
             Else
                 Throw
             End If
-        Catch ex As Exception
-            Throw
         End Try
     End Function
 
