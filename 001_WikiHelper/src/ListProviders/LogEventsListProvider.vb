@@ -20,7 +20,7 @@ Public Class LogEventsListProvider
     End Sub
 
     Private Function GetParameters(Optional ByVal iscontinued As Boolean = False) As ObjectModel.ReadOnlyDictionary(Of String, String)
-        Dim hashtable As New Dictionary(Of String, String) From {
+        Dim params As New Dictionary(Of String, String) From {
                 {"list", "logevents"},
                 {"lelimit", lelimit.ToString},
                 {"leprop", "ids|title|type|user|userid|timestamp|comment|parsedcomment|details"}
@@ -33,17 +33,17 @@ Public Class LogEventsListProvider
 
         ' A title that fails the site's legal-title pattern is dropped rather than rejected, so
         ' the query then spans all titles.
-        If Not String.IsNullOrWhiteSpace(Title) AndAlso legaltitleregex.IsMatch(titlebytes) Then hashtable.Add("letitle", Title)
-        If Not String.IsNullOrWhiteSpace(LogType) Then hashtable.Add("letype", LogType)
-        If LogStart > Date.MinValue Then hashtable.Add("lestart", ToIsoTimestamp(LogStart))
-        If LogEnd > Date.MinValue Then hashtable.Add("leend", ToIsoTimestamp(LogEnd))
+        If Not String.IsNullOrWhiteSpace(Title) AndAlso legaltitleregex.IsMatch(titlebytes) Then params.Add("letitle", Title)
+        If Not String.IsNullOrWhiteSpace(LogType) Then params.Add("letype", LogType)
+        If LogStart > Date.MinValue Then params.Add("lestart", ToIsoTimestamp(LogStart))
+        If LogEnd > Date.MinValue Then params.Add("leend", ToIsoTimestamp(LogEnd))
         ' A user name matching the site's invalid-name pattern is likewise dropped, and the query
         ' then spans all users.
-        If Not String.IsNullOrWhiteSpace(Executer) AndAlso Not invalidusernamereg.IsMatch(Executer) Then hashtable.Add("leuser", Executer)
+        If Not String.IsNullOrWhiteSpace(Executer) AndAlso Not invalidusernamereg.IsMatch(Executer) Then params.Add("leuser", Executer)
 
-        If iscontinued Then hashtable.Add("lecontinue", lecontinue)
-        lesite.FillWithInfoParams(hashtable)
-        Return ToReadOnlyDictionary(hashtable)
+        If iscontinued Then params.Add("lecontinue", lecontinue)
+        lesite.FillWithInfoParams(params)
+        Return ToReadOnlyDictionary(params)
     End Function
 
     Public Property LogType As String
@@ -70,8 +70,7 @@ Public Class LogEventsListProvider
     ''' </summary>
     Private ReadOnly Property ParametersHashCode As Double Implements IQueryContinuable.ParametersHashCode
         Get
-            Dim seed As Integer = 13
-            Dim result As Double = seed
+            Dim result As Double = 13
             result = result * 17 + GetParamHashCode(LogType)
             result = result * 17 + LogStart.GetHashCode
             result = result * 17 + LogEnd.GetHashCode

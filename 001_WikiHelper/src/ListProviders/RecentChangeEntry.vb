@@ -343,10 +343,10 @@ Public Class RecentChangeEntry
     <System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)>
     Public ReadOnly Property LengthChangedString As String
         Get
-            Dim tmp As Integer = LengthChanged
+            Dim change As Integer = LengthChanged
             ' Invariant culture keeps the digits and minus sign the same on every locale. 42 gives
             ' "+42", -7 gives "-7", and 0 gives "0" with no sign.
-            If tmp > 0 Then Return "+" & tmp.ToString(Globalization.CultureInfo.InvariantCulture) Else Return tmp.ToString(Globalization.CultureInfo.InvariantCulture)
+            If change > 0 Then Return "+" & change.ToString(Globalization.CultureInfo.InvariantCulture) Else Return change.ToString(Globalization.CultureInfo.InvariantCulture)
         End Get
     End Property
 
@@ -355,12 +355,12 @@ Public Class RecentChangeEntry
         Get
             ' Returns an empty string, not Nothing, when there are no tags.
             If Not HasTags Then Return ""
-            Dim myret As String = ""
-            For Each tmpitem In Tags
+            Dim tagText As String = ""
+            For Each tag In Tags
                 ' Each tag name is followed by a space: tags a and b give "a b ".
-                myret &= tmpitem & Space(1)
+                tagText &= tag & " "
             Next
-            Return myret
+            Return tagText
         End Get
     End Property
 #End Region

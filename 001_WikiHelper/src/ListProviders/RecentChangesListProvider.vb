@@ -1,5 +1,4 @@
 Imports System.Collections.ObjectModel
-Imports System.Text.RegularExpressions
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Converters
 Imports Newtonsoft.Json.Linq
@@ -37,25 +36,25 @@ Public Class RecentChangesListProvider
     Public Property IsMyEditsExcluded As Boolean
     Private ReadOnly Property RcShow As String
         Get
-            Dim temp_1 As String = ""
-            Dim temp_2 As String = ""
-            Dim temp_3 As String = ""
-            Dim temp_4 As String = ""
+            Dim unpatrolled As String = ""
+            Dim anonymous As String = ""
+            Dim minor As String = ""
+            Dim bot As String = ""
             ' The unpatrolled filter is silently dropped when the current user cannot patrol.
             If Me.IncludeUnpatrolledOnly AndAlso
                 Me.rcsite.CurrentUserInfo.CanPatrol Then
-                temp_1 = "!patrolled"
+                unpatrolled = "!patrolled"
             End If
             If Me.IsAnonymousExcluded Then
-                temp_2 = "!anon"
+                anonymous = "!anon"
             End If
             If Me.IsMinorEditsExcluded Then
-                temp_3 = "!minor"
+                minor = "!minor"
             End If
             If Me.IsBotEditsExcluded Then
-                temp_4 = "!bot"
+                bot = "!bot"
             End If
-            Return CombineValue(temp_1, temp_2, temp_3, temp_4)
+            Return CombineValue(unpatrolled, anonymous, minor, bot)
         End Get
     End Property
     Private ReadOnly Property CurrentParameters As ReadOnlyDictionary(Of String, String)
@@ -70,10 +69,9 @@ Public Class RecentChangesListProvider
                 rd.Add("rcprop", "title|timestamp|ids|user|userid|comment|parsedcomment|flags|sizes|redirect|loginfo")
             End If
             Dim rcs As String = RcShow
-            If RcShow <> "" Then
+            If rcs <> "" Then
                 rd.Add("rcshow", rcs)
             End If
-            Dim iue_regex As New Regex(Me.rcsite.CurrentSiteInfo.InvalidUserNameExpression)
             ' The current user stands in for ExcludeUser while the flag is set; the property itself
             ' is left as the caller set it.
             Dim excluded As String = Me.ExcludeUser
@@ -91,7 +89,7 @@ Public Class RecentChangesListProvider
             Return rd.ToReadOnlyDictionary
         End Get
     End Property
-    Private Class RecentChangeItemCreater
+    Private Class RecentChangeItemCreator
         Inherits CustomCreationConverter(Of IRecentChangeEntry)
         ''' <summary>
         ''' Never called, because ReadJson uses the overload that receives the loaded object.
@@ -100,19 +98,19 @@ Public Class RecentChangesListProvider
             Throw New NotImplementedException()
         End Function
         Public Overloads Function Create(objectType As Type, jobj As JObject) As IRecentChangeEntry
-            Dim type_value As String = jobj.Property("type")
-            Dim type As IRecentChangeEntry
-            Select Case type_value
+            Dim entryType As String = jobj.Property("type")
+            Dim entry As IRecentChangeEntry
+            Select Case entryType
                 Case "new", "edit"
-                    type = New RecentChangeEntry
+                    entry = New RecentChangeEntry
                 Case "log"
-                    type = New RecentChangeLogEntry
+                    entry = New RecentChangeLogEntry
                 Case Else
                     ' A single entry of an unknown type makes the whole pull fail, not just that
                     ' entry.
-                    Throw New NotSupportedException($"不支持类型为{type_value}的数据。")
+                    Throw New NotSupportedException($"不支持类型为{entryType}的数据。")
             End Select
-            Return type
+            Return entry
         End Function
         ''' <summary>
         ''' The whole object is loaded first so its "type" field can pick the concrete entry class.
@@ -131,18 +129,16 @@ Public Class RecentChangesListProvider
     Public Async Function PullRecentChangesAsync(token As Threading.CancellationToken) As Task(Of ReadOnlyCollection(Of IRecentChangeEntry))
         Dim resp As JToken = Await Me.rcsite.BaseClient.GetAsync(Me.rcsite.ApiUri, "pull-recent-changes", "query", Me.CurrentParameters, token)
         Me.rcsite.ManuallyUpdateInfo(resp)
-        Dim rcResult As ReadOnlyCollection(Of IRecentChangeEntry) = Await Me.DeserializeData(resp("query")("recentchanges"))
-        Return rcResult
+        Return Await Me.DeserializeData(resp("query")("recentchanges"))
     End Function
     Public Async Function PullRecentChangesAsync() As Task(Of ReadOnlyCollection(Of IRecentChangeEntry))
-        Dim item As ReadOnlyCollection(Of IRecentChangeEntry) = Await Me.PullRecentChangesAsync(Threading.CancellationToken.None)
-        Return item
+        Return Await Me.PullRecentChangesAsync(Threading.CancellationToken.None)
     End Function
     Private Async Function DeserializeData(token As JToken) As Task(Of ReadOnlyCollection(Of IRecentChangeEntry))
-        Dim creater As New RecentChangeItemCreater
+        Dim creator As New RecentChangeItemCreator
         ' The token is serialized back to text and parsed on a pool thread, keeping that work off
         ' the caller's thread.
-        Return Await Task.Run(Function() JsonConvert.DeserializeObject(Of ReadOnlyCollection(Of IRecentChangeEntry))(token.ToString, creater))
+        Return Await Task.Run(Function() JsonConvert.DeserializeObject(Of ReadOnlyCollection(Of IRecentChangeEntry))(token.ToString, creator))
     End Function
 
 End Class

@@ -57,11 +57,11 @@ Public Class RevisionsListProvider
             Dim userNameRegex As New Regex(Me.site.CurrentSiteInfo.InvalidUserNameExpression)
             ' "max" replaces the numeric limit whenever UseMaxLimit is set.
             params.Add("rvlimit", If(Me.UseMaxLimit, "max", rvlimit.ToString()))
-            ' CDate(Nothing) is Date.MinValue, so a date left at its default is not sent.
-            If RevisionStart > CDate(Nothing) Then
+            ' A date left at its default, Date.MinValue, is not sent.
+            If RevisionStart > Date.MinValue Then
                 params.Add("rvstart", ToIsoTimestamp(RevisionStart))
             End If
-            If RevisionEnd > CDate(Nothing) Then
+            If RevisionEnd > Date.MinValue Then
                 params.Add("rvend", ToIsoTimestamp(RevisionEnd))
             End If
             ' Ids of zero or less count as unset and are omitted.
@@ -161,11 +161,11 @@ Public Class RevisionsListProvider
     ''' and a page with no revision inside the filters adds none.
     ''' </summary>
     Private Async Function ParseDataAsync(dataToken As JToken) As Task(Of ReadOnlyCollection(Of Revision))
-        Dim cnt = dataToken("query")("pages").ToString()
+        Dim pagesJson = dataToken("query")("pages").ToString()
         Dim result = New List(Of Revision)()
         ' Deserialization runs on the thread pool so the caller is not blocked.
         Dim queryPages = Await Task.Run(Function()
-                                            Return JsonConvert.DeserializeObject(Of ReadOnlyCollection(Of RevisionQueryResult))(cnt)
+                                            Return JsonConvert.DeserializeObject(Of ReadOnlyCollection(Of RevisionQueryResult))(pagesJson)
                                         End Function)
         For Each page In queryPages
             If page.Missing Then
