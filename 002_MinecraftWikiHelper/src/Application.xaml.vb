@@ -55,11 +55,7 @@ Public Class Application
     Friend ReadOnly Property Info() As Global.Microsoft.VisualBasic.ApplicationServices.AssemblyInfo
         <Global.System.Diagnostics.DebuggerHiddenAttribute()>
         Get
-            Dim ___info As Global.Microsoft.VisualBasic.ApplicationServices.AssemblyInfo = Nothing
-            If (___info Is Nothing) Then
-                ___info = New Global.Microsoft.VisualBasic.ApplicationServices.AssemblyInfo(Global.System.Reflection.Assembly.GetExecutingAssembly)
-            End If
-            Return ___info
+            Return New Global.Microsoft.VisualBasic.ApplicationServices.AssemblyInfo(Global.System.Reflection.Assembly.GetExecutingAssembly)
         End Get
     End Property
 
@@ -126,8 +122,8 @@ Public Class Application
         Try
             Await DialogManager.ShowMessageAsync(AppMainWindow, "错误", msg)
         Catch ex As InvalidOperationException
-            ' 捕获 this exception is dirty but good way to handle probable InvalidOperationException here 
-            '  when async dialog task can be in wrong time invoked
+            ' Catching this exception is a dirty but good way to handle the InvalidOperationException
+            ' that an async dialog task invoked at the wrong time can throw here.
         End Try
     End Sub
 

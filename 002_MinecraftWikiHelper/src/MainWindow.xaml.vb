@@ -101,7 +101,7 @@ Public Class MainWindow
         ' A new DispatcherTimer starts disabled. Thirty seconds matches the interval slider's
         ' default.
         Dim rcTimer As New Threading.DispatcherTimer With {.Interval = TimeSpan.FromSeconds(30)}
-        My.MyWpfExtension.Application.Properties("rc-timer") = rcTimer
+        My.Application.Properties("rc-timer") = rcTimer
     End Sub
 
     Private Shared ReadOnly AppSitePropertyKey As DependencyPropertyKey = DependencyProperty.RegisterReadOnly("AppSite", GetType(WikiSite), GetType(MainWindow), New PropertyMetadata(Nothing))
@@ -114,16 +114,16 @@ Public Class MainWindow
     End Property
 
     Private Async Function Connect() As Task
-        My.MyWpfExtension.Log.WriteEntry("正在连接中文 Minecraft Wiki...")
+        My.Log.WriteEntry("正在连接中文 Minecraft Wiki...")
         Try
             mwSite = Await WikiSite.CreateAsync(mwClient, New Uri("https://minecraft-zh.gamepedia.com/api.php?"))
-            My.MyWpfExtension.Log.WriteEntry("连接成功。")
+            My.Log.WriteEntry("连接成功。")
             SetValue(AppSitePropertyKey, mwSite)
-            My.MyWpfExtension.Application.Properties("rc") = New ListProviders.RecentChangesListProvider(mwSite)
+            My.Application.Properties("rc") = New ListProviders.RecentChangesListProvider(mwSite)
             SetValue(RcInstancePropertyKey, My.Application.Properties("rc"))
         Catch ex As Exception
             ExceptionInfo = ex.Message
-            My.MyWpfExtension.Log.WriteEntry("连接失败，" & ex.Message, TraceEventType.Error)
+            My.Log.WriteEntry("连接失败，" & ex.Message, TraceEventType.Error)
         Finally
             ' Clears the overlay on success and on failure. Reconnect does not set it back to
             ' True.
@@ -173,7 +173,7 @@ Public Class MainWindow
                     .NegativeButtonVisibility = Visibility.Visible
                 }
                 Dim loginDialog As LoginDialogData
-                My.MyWpfExtension.Log.WriteEntry("正在登录...")
+                My.Log.WriteEntry("正在登录...")
                 loginDialog = Await DialogManager.ShowLoginAsync(Me, "登录", "要使用帐户功能，请登录。", loginOptions)
 
                 ' Nothing means the dialog was cancelled.
@@ -181,9 +181,9 @@ Public Class MainWindow
                 Else
                     Try
                         Await mwSite.LoginAsync(loginDialog.Username, loginDialog.Password)
-                        My.MyWpfExtension.Log.WriteEntry("登录成功。用户名称：" & mwSite.CurrentUserInfo.Name)
+                        My.Log.WriteEntry("登录成功。用户名称：" & mwSite.CurrentUserInfo.Name)
                     Catch ex As Exception
-                        My.MyWpfExtension.Log.WriteEntry("登录失败，" & ex.Message, TraceEventType.Error)
+                        My.Log.WriteEntry("登录失败，" & ex.Message, TraceEventType.Error)
                         ' Not awaited. The login handler finishes without waiting for the message
                         ' to close.
                         ShowMsgAsync("登录失败", ex.Message)
@@ -208,11 +208,11 @@ Public Class MainWindow
 
     Private Async Sub Logout_Executed(sender As Object, e As ExecutedRoutedEventArgs)
         Try
-            My.MyWpfExtension.Log.WriteEntry("正在退出登录...")
+            My.Log.WriteEntry("正在退出登录...")
             ' Closed before the request so the popup does not stay up while logout runs.
             CurrentUserInfoPopup.IsOpen = False
             Await mwSite.LogOutAsync
-            My.MyWpfExtension.Log.WriteEntry("已退出登录。")
+            My.Log.WriteEntry("已退出登录。")
         Catch ex As Exception
             ShowMsgAsync("退出登录时遇到错误", ex.Message)
         End Try
