@@ -10,7 +10,7 @@ Imports MinecraftWikiHelper.Module1
 Imports WikiHelper
 
 Public Class DiffViewPage
-    Public Shared ReadOnly RcRevisionProperty As DependencyProperty = DependencyProperty.Register(
+    Public Shared ReadOnly RcEntryProperty As DependencyProperty = DependencyProperty.Register(
         NameOf(RcEntry), GetType(RecentChangeEntry), GetType(DiffViewPage), New PropertyMetadata(Nothing, AddressOf RcEntry_ValueChanged))
 
     Public Shared ReadOnly ExceptionInfoProperty As DependencyProperty =
@@ -25,10 +25,10 @@ Public Class DiffViewPage
 
     Public Property RcEntry As RecentChangeEntry
         Get
-            Return GetValue(RcRevisionProperty)
+            Return GetValue(RcEntryProperty)
         End Get
         Set(value As RecentChangeEntry)
-            SetValue(RcRevisionProperty, value)
+            SetValue(RcEntryProperty, value)
         End Set
     End Property
 
@@ -133,14 +133,14 @@ Public Class DiffViewPage
     ''' User holds the address passed to GetIpInfo.
     ''' </summary>
     Private Shared Async Sub RcEntry_ValueChanged(sender As DependencyObject, e As DependencyPropertyChangedEventArgs)
-        Dim sndr As DiffViewPage = sender
-        Dim rce As RecentChangeEntry = e.NewValue
+        Dim page As DiffViewPage = sender
+        Dim entry As RecentChangeEntry = e.NewValue
 
-        If Not rce.IsAnonymous Then Return
-        My.Log.WriteEntry($"正在获取{rce.User}的归属地...")
+        If Not entry.IsAnonymous Then Return
+        My.Log.WriteEntry($"正在获取{entry.User}的归属地...")
         Try
-            Dim ipinfo = Await GetIpInfo(rce.User)
-            sndr.IpLocation = ipinfo.Addr
+            Dim ipinfo = Await GetIpInfo(entry.User)
+            page.IpLocation = ipinfo.Addr
             My.Log.WriteEntry("IP归属地获取成功。")
         Catch ex As HttpRequestException
             My.Log.WriteEntry("遇到网络错误，IP归属地获取失败。")

@@ -18,14 +18,14 @@ Module Module1
         End Get
     End Property
 
-    Function ParseRelatvieUri(u As Uri) As ReadOnlyDictionary(Of String, String)
+    Function ParseRelativeUri(u As Uri) As ReadOnlyDictionary(Of String, String)
         If u Is Nothing Then Return Nothing
         ' OriginalString also works for relative URIs, whose Query property would throw.
-        Dim x As String = u.OriginalString
-        Dim idx As Integer = x.IndexOf("?"c)
+        Dim uriText As String = u.OriginalString
+        Dim idx As Integer = uriText.IndexOf("?"c)
         ' No query gives Nothing, not an empty dictionary; pairs without "=" are skipped.
         If idx = -1 Then Return Nothing
-        Dim para() As String = x.Substring(idx + 1).Split("&"c)
+        Dim para() As String = uriText.Substring(idx + 1).Split("&"c)
         Dim idx2 As Integer
         Dim dic As New Dictionary(Of String, String)
         For Each item In para

@@ -50,15 +50,15 @@ Public Class RecentChangesPage : Inherits Page
             {"abusefilter", AddressOf AbuseFilterProceed},
             {"block", AddressOf BlockProceed},
             {"delete", AddressOf DeleteProceed},
-            {"import", AddressOf ImpProceed},
+            {"import", AddressOf ImportProceed},
             {"move", AddressOf MoveProceed}
         }
 
         Private Function RightsProceed(data As RecentChangeLogEntry) As LogViewEntry
             Dim oldRights = data.Parameters("oldmetadata")
             Dim newRights = data.Parameters("newmetadata")
-            Dim old = JsonConvert.DeserializeObject(Of ReadOnlyCollection(Of RightsMetaData))(oldRights.ToString)
-            Dim nw = JsonConvert.DeserializeObject(Of ReadOnlyCollection(Of RightsMetaData))(newRights.ToString)
+            Dim oldGroups = JsonConvert.DeserializeObject(Of ReadOnlyCollection(Of RightsMetaData))(oldRights.ToString)
+            Dim newGroups = JsonConvert.DeserializeObject(Of ReadOnlyCollection(Of RightsMetaData))(newRights.ToString)
             Dim sbOld As New Text.StringBuilder
             Dim sbNew As New Text.StringBuilder
             Dim needRemove As Boolean
@@ -71,10 +71,10 @@ Public Class RecentChangesPage : Inherits Page
                 .Reason = data.ParsedComment
             }
             sbOld.Append("的用户组从")
-            If old.Count = 0 Then
+            If oldGroups.Count = 0 Then
                 sbOld.Append("无")
             Else
-                For Each grp In old
+                For Each grp In oldGroups
                     sbOld.Append(UserGroupLocalized(grp.Group))
                     If grp.ExpiryValue <> DateTimeOffset.MaxValue Then
                         sbOld.Append("（任期至" & grp.ExpiryValue.LocalDateTime.ToLongDateString & grp.ExpiryValue.LocalDateTime.ToShortTimeString & "）")
@@ -90,10 +90,10 @@ Public Class RecentChangesPage : Inherits Page
             End If
 
             sbNew.Append("更改至")
-            If nw.Count = 0 Then
+            If newGroups.Count = 0 Then
                 sbNew.Append("无")
             Else
-                For Each grp In nw
+                For Each grp In newGroups
                     sbNew.Append(UserGroupLocalized(grp.Group))
                     If grp.ExpiryValue <> DateTimeOffset.MaxValue Then
                         sbNew.Append("（任期至" & grp.ExpiryValue.LocalDateTime.ToLongDateString & grp.ExpiryValue.LocalDateTime.ToShortTimeString & "）")
@@ -286,7 +286,7 @@ Public Class RecentChangesPage : Inherits Page
             Return LogPage
         End Function
 
-        Private Function ImpProceed(data As RecentChangeLogEntry) As LogViewEntry
+        Private Function ImportProceed(data As RecentChangeLogEntry) As LogViewEntry
             Return New LogViewEntry With {
                 .LogType = "导入日志",
                 .DateTime = data.Date,
@@ -451,7 +451,7 @@ Public Class RecentChangesPage : Inherits Page
     ''' the UI thread: Await resumes on the dispatcher, so Exit runs on the thread that entered.
     ''' </summary>
     Private rcLock As New SpinLock
-    Private updPatrollLock As New SpinLock
+    Private updPatrolLock As New SpinLock
     Private updPatrolSource As CancellationTokenSource
 
     Private Async Sub RecentChangesPage_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
@@ -474,7 +474,7 @@ Public Class RecentChangesPage : Inherits Page
         End If
         Try
             My.Log.WriteEntry("正在拉取最近更改...")
-            Dim data0 = Await rcInstance.PullRecentChangesAsync
+            Dim changes = Await rcInstance.PullRecentChangesAsync
             ' The list is cleared only once the lock is taken and the pull has succeeded, so a
             ' skipped or failed refresh leaves the current entries on screen.
             obdata.Clear()
@@ -482,29 +482,29 @@ Public Class RecentChangesPage : Inherits Page
             ' Groups either by the local calendar day, named without leading zeros (yyyy年M月d日), or
             ' by user name.
             If AppMainWindow.SortByTimeRB.IsChecked Then
-                data = From entry In data0
+                data = From entry In changes
                        Group entry By gn = entry.Date.LocalDateTime.Date Into res = Group
-                       Select results = res, c = res.Count, groupname = gn.ToString("yyyy年M月d日")
+                       Select results = res, count = res.Count, groupname = gn.ToString("yyyy年M月d日")
 
             Else
-                data = From entry In data0
+                data = From entry In changes
                        Group entry By gn = entry.User Into res = Group
-                       Select results = res, c = res.Count, groupname = gn
+                       Select results = res, count = res.Count, groupname = gn
             End If
             My.Log.WriteEntry("拉取最近更改完成。")
-            Dim Proc As New LogViewProcess
+            Dim processor As New LogViewProcess
             For Each group In data
                 Dim newgroup As New RcEntriesList With {
-                    .GroupName = group.groupname + "（" + group.c.ToString + "条记录）"
+                    .GroupName = group.groupname + "（" + group.count.ToString + "条记录）"
                 }
                 For Each entry In group.results
                     ' Only log entries go through LogViewProcess; every other entry is added
                     ' unchanged.
                     If TypeOf entry Is RecentChangeLogEntry Then
-                        Dim dat = DirectCast(entry, RecentChangeLogEntry)
-                        Dim proced = Proc.Proceed(dat)
-                        If proced IsNot Nothing Then
-                            newgroup.Add(proced)
+                        Dim logEntry = DirectCast(entry, RecentChangeLogEntry)
+                        Dim viewEntry = processor.Proceed(logEntry)
+                        If viewEntry IsNot Nothing Then
+                            newgroup.Add(viewEntry)
                         End If
                     Else
                         newgroup.Add(DirectCast(entry, IRecentChangeEntry))
@@ -542,10 +542,10 @@ Public Class RecentChangesPage : Inherits Page
     Private Sub RcEntryTarget_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
         If e.Parameter IsNot Nothing Then
             Try
-                Dim cdsender = DirectCast(e.Parameter, LogViewEntry)
+                Dim entry = DirectCast(e.Parameter, LogViewEntry)
                 ' A parameter that is not a LogViewEntry leaves CanExecute at its default of
                 ' False.
-                e.CanExecute = Not cdsender.IsTargetLinkUnavaliable
+                e.CanExecute = Not entry.IsTargetLinkUnavaliable
             Catch ex As InvalidCastException
             End Try
         End If
@@ -595,7 +595,7 @@ Public Class RecentChangesPage : Inherits Page
                 If data.OriginalData.LogType = "upload" Then
                     ' Enabled only for upload log entries, when the current user can patrol and no
                     ' patrol call is pending.
-                    e.CanExecute = Not updPatrollLock.IsHeld AndAlso mwSite.CurrentUserInfo.CanPatrol
+                    e.CanExecute = Not updPatrolLock.IsHeld AndAlso mwSite.CurrentUserInfo.CanPatrol
                 End If
             Catch ex As InvalidCastException
             End Try
@@ -605,13 +605,13 @@ Public Class RecentChangesPage : Inherits Page
     Private Async Sub UploadPatrol_Executed(sender As Object, e As ExecutedRoutedEventArgs)
         ' Same busy-flag pattern as RefreshRcListAsync: a second click while patrolling is
         ' ignored.
-        If updPatrollLock.IsHeld Then
+        If updPatrolLock.IsHeld Then
             Exit Sub
         End If
-        Dim lockToken As Boolean
+        Dim lockTaken As Boolean
         Dim data As LogViewEntry
-        Call updPatrollLock.TryEnter(lockToken)
-        If lockToken Then
+        Call updPatrolLock.TryEnter(lockTaken)
+        If lockTaken Then
             data = DirectCast(RcDataView.SelectedItem, LogViewEntry)
             updPatrolSource = New CancellationTokenSource
         Else
@@ -627,7 +627,7 @@ Public Class RecentChangesPage : Inherits Page
             ' Disposing and releasing here, even on failure, lets UploadPatrol_CanExecute enable
             ' the command again.
             updPatrolSource.Dispose()
-            updPatrollLock.Exit()
+            updPatrolLock.Exit()
         End Try
     End Sub
 
@@ -640,31 +640,31 @@ Public Class RecentChangesPage : Inherits Page
 
     Private Async Sub RcEntryTarget_Executed(sender As Object, e As ExecutedRoutedEventArgs)
         Dim para = DirectCast(e.Parameter, LogViewEntry)
-        Dim tartext = para.Target
+        Dim targetTitle = para.Target
         ' Block and rights entries show the user name without its namespace; the link opens the
         ' user page.
-        If para.OriginalData.LogType = "block" OrElse para.OriginalData.LogType = "rights" Then tartext = para.OriginalData.Title
+        If para.OriginalData.LogType = "block" OrElse para.OriginalData.LogType = "rights" Then targetTitle = para.OriginalData.Title
         Dim settings As New MetroDialogSettings With {
             .AffirmativeButtonText = "是",
             .NegativeButtonText = "否"
         }
-        Dim result = Await DialogManager.ShowMessageAsync(AppMainWindow, "打开外部程序", My.Application.Info.Title & "需要打开外部浏览器以查看" & tartext & vbCrLf & "是否继续？", MessageDialogStyle.AffirmativeAndNegative, settings)
+        Dim result = Await DialogManager.ShowMessageAsync(AppMainWindow, "打开外部程序", My.Application.Info.Title & "需要打开外部浏览器以查看" & targetTitle & vbCrLf & "是否继续？", MessageDialogStyle.AffirmativeAndNegative, settings)
         ' The browser opens only after the user picks 是.
         If result = MessageDialogResult.Affirmative Then
-            AppStartProcess("http://minecraft-zh.gamepedia.com/index.php?title=" & Uri.EscapeDataString(tartext))
+            AppStartProcess("http://minecraft-zh.gamepedia.com/index.php?title=" & Uri.EscapeDataString(targetTitle))
         End If
     End Sub
 
     Private Async Sub RcTarget_Executed(sender As Object, e As ExecutedRoutedEventArgs)
         Dim para = DirectCast(e.Parameter, RecentChangeEntry)
-        Dim tartext = para.Title
+        Dim targetTitle = para.Title
         Dim settings As New MetroDialogSettings With {
             .AffirmativeButtonText = "是",
             .NegativeButtonText = "否"
         }
-        Dim result = Await DialogManager.ShowMessageAsync(AppMainWindow, "打开外部程序", My.Application.Info.Title & "需要打开外部浏览器以查看" & tartext & vbCrLf & "是否继续？", MessageDialogStyle.AffirmativeAndNegative, settings)
+        Dim result = Await DialogManager.ShowMessageAsync(AppMainWindow, "打开外部程序", My.Application.Info.Title & "需要打开外部浏览器以查看" & targetTitle & vbCrLf & "是否继续？", MessageDialogStyle.AffirmativeAndNegative, settings)
         If result = MessageDialogResult.Affirmative Then
-            AppStartProcess("http://minecraft-zh.gamepedia.com/index.php?title=" & Uri.EscapeDataString(tartext))
+            AppStartProcess("http://minecraft-zh.gamepedia.com/index.php?title=" & Uri.EscapeDataString(targetTitle))
         End If
     End Sub
 

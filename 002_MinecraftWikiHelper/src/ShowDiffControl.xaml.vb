@@ -16,12 +16,11 @@ Public Class ShowDiffControl
     ''' Copies this control's font settings so every line in both panes renders alike.
     ''' </summary>
     Private Function GetTextBlock() As TextBlock
-        Dim addTextBlock As New TextBlock With {
+        Return New TextBlock With {
                     .FontFamily = FontFamily,
                     .FontSize = FontSize,
                     .FontStretch = FontStretch,
                     .FontWeight = FontWeight}
-        Return addTextBlock
     End Function
 
 
@@ -143,8 +142,8 @@ Public Class ShowDiffControl
                         ' A colspan of 2 on the first cell means the line has no old side, and its
                         ' new text sits in td[3].
                         If nodeLeft.GetAttributeValue("colspan", "") = "2" Then
-                            Dim nodeStrange As HtmlNode = tr.SelectSingleNode("./td[3]/div")
-                            For Each div In nodeStrange.ChildNodes
+                            Dim nodeAdded As HtmlNode = tr.SelectSingleNode("./td[3]/div")
+                            For Each div In nodeAdded.ChildNodes
                                 ' The whole added line takes the ins colour, not just the marked
                                 ' parts.
                                 ParseEditDetail(rightTextBlock, div, Color.FromRgb(&HD8, &HEC, &HFF))
