@@ -292,7 +292,7 @@ Public Class WikiClient
             Dim finalParams As New Dictionary(Of String, String)(parameters) From {
                 {"action", action},
                 {"format", "json"},
-                {"formatversion", "2"},
+                {"formatversion", CStr(CurrentFormatVersion)},
                 {"maxlag", "5"},
                 {"curtimestamp", ""},
                 {"errorformat", "plaintext"}
